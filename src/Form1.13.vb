@@ -4,7 +4,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     ' Dimensional constants
-    Private Const MX As Integer = 119 ' Maximum value of X-coordinate
 
 
     ' Velocity movement constants
@@ -12,17 +11,6 @@ Partial Public Class Form1
     ' Game object constants
 
     ' Terrain constants
-    Private Const WaterChars As String = "ñòóôõö÷øùúûüýþÿvwxy" ' Deepwater characters
-    ''' <summary>
-    ''' The heatbeam also consults this list. Only a cell's first character is tested.
-    ''' </summary>
-    Private Const Unfreezables As String = "$?!/OQSUVWopqrstuz ABCDEFGHIJKLMNabcdefghijklmn""#9:35•—³º;{}–" & ChrW(18) & ChrW(127) & "€" & ChrW(129) & "‚ƒ„…†‡ˆ‰" & ChrW(19) & ChrW(20) ' Anything that can't be frozen over
-    Private Const Anapalmic As String = ":ZzOQSUVWopqrstu ?!/;{|}" & ChrW(18) & "3/?""#_‹Ž’ºš›¸" & ChrW(157) & "ž´–1+,()*PRT`Š·‘Ÿ¡¨¥¦¶" & ChrW(127) & "€" & ChrW(129) & "‚ƒ„…†‡ˆ‰ñòóôõö÷øùúûüýþÿvwxy" ' Won't be napalmed
-    Private Const HookableChars As String = "1$,()*PRT’ŽŸ¡¦¶·–" ' Hookable surfaces
-    ''' <summary>
-    ''' Every bullet element either stops or bounces on these.
-    ''' </summary>
-    Private Const WaveBlocker As String = "`¸+Y^š›" & ChrW(157) & "ž´" & ChrW(141) & "1$,()*PRT’ŽŸ¡¦¶·–" ' Will block waves from passing
 
     ' Global variables
 

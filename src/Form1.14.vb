@@ -2,26 +2,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region " Global Constants "
-    ''' <summary>
-    ''' Several of these constants also serve as plain map coordinates or event numbers in
-    ''' AssignEvent, for example MY as X = 89 and as event 89. Changing a value here moves those
-    ''' triggers too.
-    ''' </summary>
-    Private Const MY As Int32 = 89
-    Private Const SCRTLWIDE As Int32 = 40
-    Private Const SCRTLWIDEEX As Int32 = SCRTLWIDE - 1
-    Private Const SCRTLHGT As Int32 = 30
-    Private Const SCRTLHGTEX As Int32 = SCRTLHGT - 1
-    Private Const GY As Int32 = 11
-    Private Const METAFLIGHTTIME As Int32 = 26
-    Private Const TOGGLEXYRATE As Int32 = 128
-    Private Const ENEMIESMAX As Int32 = 99
-    Private Const LIGHTSIDERMAX As Int32 = 50
-    Private Const SHUTTERSPEED As Int32 = 300
-    Private Const HIGHJUMPMAX As Int32 = 25
-    Private Const CARSPEED As Int32 = 10
-    Private Const CHARACTERCOUNT As Int32 = 90
-    Private Const CHARLINECOUNT As Int32 = 35
 #End Region
 
 #Region " Global Variables "
@@ -369,6 +349,37 @@ Partial Public Class Form1
             Case 194
                 EventIndicator = 112
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' Runs the event in EventIndicator, then hands play back. A guarded event sets its EventFlag
+    ''' bit so that AssignEvent gives it once. A camera raises the alert and its countdown; a
+    ''' countdown run out kills the player.
+    ''' </summary>
+    Private Sub ProcessEvent()
+        EventCtr += 1
+        Select Case EventIndicator
+            Case 2 : EventFlag = EventFlag Or &H1
+            Case 5 : EventFlag = EventFlag Or &H2
+            Case 6 : EventFlag = EventFlag Or &H4
+            Case 7 : EventFlag = EventFlag Or &H8
+            Case 8 : EventFlag = EventFlag Or &H10
+            Case 10 : EventFlag = EventFlag Or &H20
+            Case 29 : EventFlag = EventFlag Or &H200
+            Case 49 : EventFlag = EventFlag Or &H400
+            Case 60 : EventFlag = EventFlag Or &H800
+            Case 39, 66 : EventFlag = EventFlag Or &H1000
+            Case 40 : EventFlag = EventFlag Or &H2000
+            Case 83, 84 : EventFlag = EventFlag Or &H8000
+            Case 28 : EventFlag = EventFlag Or &H10000
+            Case 92 : EventFlag = EventFlag Or &H80000
+            Case 1200, 1400
+                AlertEnable = True
+                If Hourglass = 0 Then Hourglass = 2000
+            Case 1500
+                Dispmode = DispModes.Death : SecTick = 0
+        End Select
+        EventIndicator = 0 : EventCtr = 0
     End Sub
 #End Region
 

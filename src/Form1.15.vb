@@ -200,15 +200,15 @@ Partial Public Class Form1
         LandResolve = 5
         'Examine the realoffset of the player to snap to the grid
         If Self.Y Mod 20 = 0 Then
-            SDir = Form1.DirDefns.Down
+            SDir = Direction.South
         ElseIf Self.Y Mod 20 = 4 Then
-            SDir = Form1.DirDefns.Up
+            SDir = Direction.North
         End If
 
         If Self.X Mod 20 = 0 Then
-            SDir = Form1.DirDefns.Right
+            SDir = Direction.East
         ElseIf Self.X Mod 20 = 4 Then
-            SDir = Form1.DirDefns.Left
+            SDir = Direction.West
         End If
 
         Select Case MapID

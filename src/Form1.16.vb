@@ -3,9 +3,7 @@ Imports Microsoft.DirectX.DirectSound
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const MX As Integer = 119
     Private Const Burnables As String = "0267894ABCDEFGHIJKLMNOQS=abcdefghijklmn#"",.-"
-    Private Const WaveBlocker As String = "`¸+Y^š›" + ChrW(&H9D) + "ž´" + ChrW(&H8D) + "1$,()*PRT’ŽŸ¡¦¶·–"
 
     ''' <summary>
     ''' Runs once per tick over every cell of the current level (Map's third index is MapID). It

@@ -10,23 +10,6 @@ Imports System.Math
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' These are the highest tile indices of Map on each axis; level 7's scan stops at them.
-    ''' </summary>
-    Private Const MX As Integer = 119
-    ''' <summary>
-    ''' These are pixel limits one 20 px tile short of the map's far edge: (119 + 1) * 20 - 20 =
-    ''' 2380 and (89 + 1) * 20 - 20 = 1780.
-    ''' </summary>
-    Private Const RBORDER As Integer = ((MX + 1) * 20) - 20
-    Private Const DBORDER As Integer = ((MY + 1) * 20) - 20
-    Private Const BULLETFLIGHTTIME As Integer = 15 * 720
-    Private Const CHARACTERCOUNT As Integer = 18 * 5
-    ''' <summary>
-    ''' OPPChars lists the tiles that block enemy movement. WaveBlocker tiles also stop level 7's
-    ''' scan and its firing probe.
-    ''' </summary>
-    Private Const OPPChars As String = "5ABCDEFGHIJKLMNabcdefghijklmn$³ñòóôõö÷øùúûüýþÿvwxy;{|}–3/?""#_‹Ž’ºš›¸" & ChrW(157) & "ž´–1+,()*PRT`Š·‘Ÿ¡¨¥¦¶"
 
     Private Sub HandleDarkside()
         Dim Tmp, Tmp1, Tmp2, Tmp3, Idx1 As Integer

@@ -2,11 +2,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region " Member Fields "
-    ''' <summary>
-    ''' These sets are passed to GenCollDet, and a True result is treated as blocked, with the move
-    ''' undone.
-    ''' </summary>
-    Private Const OPPChars As String = "5ABCDEFGHIJKLMNabcdefghijklmn$³ñòóôõö÷øùúûüýþÿvwxy;{|}–3/?""#_‹Ž’ºš›¸" & ChrW(&H9D) & "ž´–1+,()*PRT`Š·‘Ÿ¡¨¥¦¶"
 #End Region
 
 #Region " Private Methods "

@@ -169,6 +169,17 @@ Partial Public Class Form1
     Fixed = 4
   End Enum
 
+  ''' <summary>
+  ''' Slots of the sound list that Form1_Load hands to Sonic3.
+  ''' </summary>
+  Public Enum Sounds
+    Gravel = 0
+    Explosion = 1
+    Hit = 2
+    DarksideSpawn = 9
+    Demo = 15
+  End Enum
+
   Public Enum DispModes
     Regular
     Scroll

@@ -4,13 +4,6 @@ Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Const MX As Integer = 119, MY As Integer = 89, SCRTLWIDE As Integer = 40, SCRTLWIDEEX As Integer = 39, SCRTLHGT As Integer = 30, SCRTLHGTEX As Integer = 29, TOGGLEXYRATE As Integer = 128  'new work
-
-    ''' <summary>
-    ''' The tile atlas is 128 columns by 64 rows of tiles.
-    ''' </summary>
-    Private Const dTX As Single = 1.0F / 128.0F
-    Private Const dTY As Single = 1.0F / 64.0F  'new work
 
     Private Sub Init()
         PsPms = New PresentParameters()

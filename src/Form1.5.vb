@@ -3,9 +3,6 @@ Imports Microsoft.DirectX
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Const MX As Integer = 119
-    Const dTX As Single = 0.0078125F
-    Const dTY As Single = 0.015625F
     ''' <summary>
     ''' Fills MapBfr with the visible map window as a triangle list. Each cell takes six vertices:
     ''' quad corners 0 to 3, then copies of corners 2 and 1. A '!' cell takes twelve. A full 41 by

@@ -7,16 +7,6 @@ Imports System.Text
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' The MAX constants are inclusive top indices, so counts are one higher: a 120×90 map and 12
-    ''' world rows.
-    ''' </summary>
-    Private Const MX As Integer = 119
-    Private Const HEIGHTCLIPPER As Single = 64
-    ''' <summary>
-    ''' A water tile gets no edge bit toward a neighbour in this set.
-    ''' </summary>
-    Private Const AquaBasedChars As String = "ñòóôõö÷øùúûüýþÿvwxy[\]=" & ChrW(23) & ChrW(24) & ChrW(25)
 
     Private Sub SetupTimer()
         Dim TimerStr As String

@@ -34,7 +34,7 @@ Partial Public Class Form1
         Me.Text = "Form1"
     End Sub
 
-    Dim D9 As Device
+    Dim D9 As Direct3D.Device
     Dim PsPms As PresentParameters
     Dim Running As Boolean
     Dim Tick As Integer
@@ -148,6 +148,7 @@ Partial Public Class Form1
     Private Const Chr30 As String = ChrW(30) 'All 4 Corners
     Private Const Chr31 As String = ChrW(31) 'All 4 Edges
     Private Const Chr27 As String = ChrW(27)
+    Private Const MUDGEN As String = "vwxy" & Chr27 & Chr28 & Chr29 & Chr30 & Chr31 'current tiles
     Private Const Chr26 As String = ChrW(26) 'Escape
     Private Const Chr147 As String = ChrW(147) 'Pipe
     Private Const Chr148 As String = ChrW(148) 'Under Pipe
@@ -229,28 +230,6 @@ Partial Public Class Form1
     Dim Cursorloc As Integer
     Dim ControlCursorloc As Integer
     Dim Filename As String
-    Enum DispModes
-        GroupDisp = 0
-        BeastDisp = 1
-        PonagaDisp = 2
-        SkyliftDisp = 4
-        BulletsDisp = 8
-        SelfDisp = 16
-        MapDotsDisp = 32
-        WorldMapDisp = 64
-        SavePointsDisp = 128
-        LandIndicatorDisp = 256
-        SpritesDisp = 512 'Beasts, Self, Moving Self, Windswept Properties, Vehicles(?)
-        EventsDisp = 1024 'Sign Doppelgangers, 3 phased events, Conveyor Belts, Shopping Carts and SignPosts
-        TimerDisp = 2048
-        InventoryDisp = 4096
-        ProfilesDisp = 8192
-        FreshnessDisp = 16384
-        ExtrasDisp = 32768
-        TitlescreenDisp = 65536
-        OptionsDisp = 131072
-        NoDisp = 262144
-    End Enum
     Dim Dispmode As DispModes
     Dim CusText(160) As String 'sonic character ID = array index, points to a character position
     Dim CusLines As Integer
@@ -344,41 +323,14 @@ Partial Public Class Form1
     Dim Controlling As Integer
 
     'enemy list: skylifts, beasts, bullets, base enemies, lightCones
-    Structure Bullet
-        Dim Loc As Point
-        Dim Timer As Integer
-        Dim Dir As Byte
-        Dim Pattern As Integer
-        Dim PatternTimer As Integer
-        Dim AngleData As Integer
-    End Structure
     Dim Bullets(BULLETSMAX) As Bullet
-    Structure Darksider
-        Dim Loc As Point
-        Dim Dir As Integer
-        Dim Mvmt As Integer
-        Dim DrawIndex As Integer
-    End Structure
     Dim Darksiders(DARKSIDERMAX) As Darksider
     Dim DarksideIndexHook As Integer
     Dim DarksideRange As Integer
     Dim OKToFish As Boolean 'to choose between fishing or collision
-    Structure Lightsider
-        Dim Loc As Point
-        Dim Hook As Integer 'onoff, containstarget, spotinglight, targetindex, onhunt
-        Dim AddDir As Integer 'tracking,detected die/hurt/speed, 
-        Dim Timer As Integer
-        Dim Lift As Integer  'never False, One-way flag, selfoneway flag, out of range  
-    End Structure
     Dim Lightsiders(LIGHTSIDERMAX) As Lightsider
     Dim LightsideIndexHook As Integer
     Dim LightsideRange As Integer
-    Structure Antipersonnel
-        Dim Loc As Point
-        Dim State As Integer     'iteration + framecount (burning state)
-        Dim MetaState As Integer  'or steele, or rookie
-        Dim SubState As Integer  'cruiseiter, knockdelay, whn in ditch
-    End Structure
     Dim Antipersonnels(ENEMIESMAX) As Antipersonnel
     Dim AntipersonnelIndexHook As Integer
     Dim AntipersonnelRange As Integer

@@ -14,10 +14,8 @@ Partial Public Class Form1
     'little note: You should never need to change these values.  These constants are everything.
     'Basicaly, anything relating to a fixed value is in here.
     'Don't try to change MX or MY unless you ARE changing all your maps
-    Private Const MX As Integer = 119 'x-size of world measured in monitors of GiantsView.  This is subtracted by 1 because an array spans from 0 to n.  119 is the highest index of a 120-length array.
     'Once again, do not change THIS value, but "playable" value may be changed...
     'here are the characters of each character-type.  This can't be determined via tilesets etc.
-    Private Const AquaBasedChars As String = "ñòóôõö÷øùúûüýþÿvwxy[\]=" & ChrW(23) & ChrW(24) & ChrW(25)
 #End Region
 
 #End Region
