@@ -747,63 +747,67 @@ Partial Public Class Form1
                         ' Darksiders must be sorted by MI. The scan starts at DarksideIndexHook
                         ' and stops at the first entry whose MI is above MapID. Entries of earlier
                         ' maps are still tested unless the hook skips them.
-                        For J = DarksideIndexHook To DARKSIDERMAX
-                            If Darksiders(J).MI <= MapID Then
-                                If Darksiders(J).Activated Then
-                                    If (Bullets(I).X + 16 > Darksiders(J).X AndAlso Darksiders(J).X + 16 > Bullets(I).X) AndAlso (Bullets(I).Y + 16 > Darksiders(J).Y AndAlso Darksiders(J).Y + 16 > Bullets(I).Y) Then
-                                        If Bullets(I).Activated AndAlso Bullets(I).Tick >= 0 Then
-                                            ' The bullet is not deactivated, so one bullet can
-                                            ' clear several Darksiders.
-                                            Darksiders(J).Activated = False
-                                            ' Random.Next excludes its upper bound, so the sound
-                                            ' is picked from DarksideSpawn up to the member just
-                                            ' before Demo in Sounds.
-                                            Bbx.PlayWave(RNG.Next(Sounds.DarksideSpawn, Sounds.Demo), True)
-                                            ' The same nine star particles are reused by every
-                                            ' kill, so a later kill restarts the burst. Their unit
-                                            ' velocities point at angles of Tick + StarIndex
-                                            ' radians.
-                                            For StarIndex = 0 To 8
-                                                ' Bullet has smashed the Darksider gang up, unleash particles
-                                                StarSplash(StarIndex) = New PointF(Darksiders(J).X, Darksiders(J).Y)
-                                                StarVelocity(StarIndex) = New PointF(Math.Cos(Tick + StarIndex), Math.Sin(Tick + StarIndex))
-                                            Next
-                                            StarTimer = CHARACTERCOUNT ' Particle timer
-                                        End If
-                                    End If
-                                End If
-                            Else
-                                Exit For
-                            End If
-                        Next
-                        For J = AntipersonnelIndexHook To ENEMIESMAX
-                            If Antipersonnels(J).MI <= MapID Then
-                                If Antipersonnels(J).Activated Then
-                                    ' Enemies use a 20-pixel box against the bullet's 16.
-                                    If (Bullets(I).X + 16 > Antipersonnels(J).X AndAlso Antipersonnels(J).X + 20 > Bullets(I).X) AndAlso (Bullets(I).Y + 16 > Antipersonnels(J).Y AndAlso Antipersonnels(J).Y + 20 > Bullets(I).Y) Then
-                                        If Bullets(I).Activated AndAlso Bullets(I).Tick >= 0 Then
-                                            ' Deactivating here means one bullet removes at most
-                                            ' one health point, and later enemies in this loop
-                                            ' skip it.
-                                            Bullets(I).Activated = False
-                                            Antipersonnels(J).Health -= 1
-                                            Bbx.PlayWave(Sounds.Hit, True)
-                                            If Antipersonnels(J).Health <= 0 Then
-                                                ' Enemy has died, replace map with win tile
-                                                Bbx.PlayWave(Sounds.Explosion, True)
-                                                Antipersonnels(J).Activated = False
-                                                ' The win tile goes into the cell under the enemy,
-                                                ' offset by CARSPEED, e.g. X 95, Y 41 gives cell (5,
-                                                ' 2).
-                                                Map((Antipersonnels(J).X + CARSPEED) \ 20, (Antipersonnels(J).Y + CARSPEED) \ 20, MapID) = Antipersonnels(J).WinTile
+                        If DarksideIndexHook > -1 Then
+                            For J = DarksideIndexHook To DARKSIDERMAX
+                                If Darksiders(J).MI <= MapID Then
+                                    If Darksiders(J).Activated Then
+                                        If (Bullets(I).X + 16 > Darksiders(J).X AndAlso Darksiders(J).X + 16 > Bullets(I).X) AndAlso (Bullets(I).Y + 16 > Darksiders(J).Y AndAlso Darksiders(J).Y + 16 > Bullets(I).Y) Then
+                                            If Bullets(I).Activated AndAlso Bullets(I).Tick >= 0 Then
+                                                ' The bullet is not deactivated, so one bullet can
+                                                ' clear several Darksiders.
+                                                Darksiders(J).Activated = False
+                                                ' Random.Next excludes its upper bound, so the sound
+                                                ' is picked from DarksideSpawn up to the member just
+                                                ' before Demo in Sounds.
+                                                Bbx.PlayWave(RNG.Next(Sounds.DarksideSpawn, Sounds.Demo), True)
+                                                ' The same nine star particles are reused by every
+                                                ' kill, so a later kill restarts the burst. Their unit
+                                                ' velocities point at angles of Tick + StarIndex
+                                                ' radians.
+                                                For StarIndex = 0 To 8
+                                                    ' Bullet has smashed the Darksider gang up, unleash particles
+                                                    StarSplash(StarIndex) = New PointF(Darksiders(J).X, Darksiders(J).Y)
+                                                    StarVelocity(StarIndex) = New PointF(Math.Cos(Tick + StarIndex), Math.Sin(Tick + StarIndex))
+                                                Next
+                                                StarTimer = CHARACTERCOUNT ' Particle timer
                                             End If
                                         End If
                                     End If
+                                Else
+                                    Exit For
                                 End If
-                            Else
-                                Exit For
-                            End If
-                        Next
+                            Next
+                        End If
+                        If AntipersonnelIndexHook > -1 Then
+                            For J = AntipersonnelIndexHook To ENEMIESMAX
+                                If Antipersonnels(J).MI <= MapID Then
+                                    If Antipersonnels(J).Activated Then
+                                        ' Enemies use a 20-pixel box against the bullet's 16.
+                                        If (Bullets(I).X + 16 > Antipersonnels(J).X AndAlso Antipersonnels(J).X + 20 > Bullets(I).X) AndAlso (Bullets(I).Y + 16 > Antipersonnels(J).Y AndAlso Antipersonnels(J).Y + 20 > Bullets(I).Y) Then
+                                            If Bullets(I).Activated AndAlso Bullets(I).Tick >= 0 Then
+                                                ' Deactivating here means one bullet removes at most
+                                                ' one health point, and later enemies in this loop
+                                                ' skip it.
+                                                Bullets(I).Activated = False
+                                                Antipersonnels(J).Health -= 1
+                                                Bbx.PlayWave(Sounds.Hit, True)
+                                                If Antipersonnels(J).Health <= 0 Then
+                                                    ' Enemy has died, replace map with win tile
+                                                    Bbx.PlayWave(Sounds.Explosion, True)
+                                                    Antipersonnels(J).Activated = False
+                                                    ' The win tile goes into the cell under the enemy,
+                                                    ' offset by CARSPEED, e.g. X 95, Y 41 gives cell (5,
+                                                    ' 2).
+                                                    Map((Antipersonnels(J).X + CARSPEED) \ 20, (Antipersonnels(J).Y + CARSPEED) \ 20, MapID) = Antipersonnels(J).WinTile
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                Else
+                                    Exit For
+                                End If
+                            Next
+                        End If
                     End If
                 End If
                 ' When the bullet the player is controlling ends, control is released, and -1

@@ -304,11 +304,12 @@ Partial Public Class Form1
                                     End If
                                 Else
                                     ' The countdown has run out. Bits 12-17 name the last bullet
-                                    ' this unit fired, and while it is still active the unit waits
-                                    ' another RNG.Next(32) ticks (0-31; a 0 rechecks next tick).
-                                    ' The Or works because the countdown field is zero here.
+                                    ' this unit fired (20 when it found no free slot), and while
+                                    ' it is still active the unit waits another RNG.Next(32)
+                                    ' ticks (0-31; a 0 rechecks next tick). The Or works because
+                                    ' the countdown field is zero here.
                                     Tmp1 = Darksiders(Idx1).Bonus \ 4096
-                                    If Bullets(Tmp1).Activated Then
+                                    If Tmp1 <= BULLETSMAX AndAlso Bullets(Tmp1).Activated Then
                                         Tmp1 = RNG.Next(32)
                                         Darksiders(Idx1).Bonus = Darksiders(Idx1).Bonus Or (Tmp1 * 64)
                                     Else

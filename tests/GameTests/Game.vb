@@ -25,9 +25,15 @@ Public Class Game
     G.Run("LoadAntipersonnel", Path.Combine(Dir, "anti.txt"))
     G.Run("LoadControls")
     G.Run("LoadWorld", Path.Combine(Dir, "files", "globedat.txt"))
+    G.Run("Init") : G.Run("InitTextures")
+    For Each B In {"MapBfr:7926", "SpriteBfr:1284", "TextBfr:18900", "TimerBfr:66", "UnderBfr:64800"}
+      G(B.Split(":"c)(0)) = New Direct3D.VertexBuffer(GetType(Direct3D.CustomVertex.TransformedColoredTextured), CInt(B.Split(":"c)(1)),
+        G("D9"), Direct3D.Usage.WriteOnly, Direct3D.CustomVertex.TransformedColoredTextured.Format, Direct3D.Pool.Managed)
+    Next
     G("Self") = New Point(960, 1160)
     G("SelfLift") = CByte(255) : G("Resolute") = 1 : G("Controlling") = -1
     G("Dispmode") = Form1.DispModes.Regular
+    G.Map(0)
     Return G
   End Function
 
