@@ -10,7 +10,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        ' Closing clears the same flag as Escape, so closing the window stops the loop too.
+        ' Closing clears the same flag as Escape, so closing the window stops the loop too. While
+        ' the loop runs the close waits for it: the loop frees the device and closes the form.
+        e.Cancel = Running
         Running = False
     End Sub
 

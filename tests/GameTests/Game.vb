@@ -12,6 +12,8 @@ Public Class Game
   Public ReadOnly Form As New Form1
 
   Public Shared ReadOnly Dir As String = Application.StartupPath
+  ''' <summary>The shipped maps 0 to 194, as LoadMap reads them, loaded once.</summary>
+  Private Shared World As Array
 
   ''' <summary>A game past Form1_Load's loading: sounds, enemies, controls, a world of plain maps.</summary>
   Public Shared Function Loaded() As Game
@@ -25,6 +27,11 @@ Public Class Game
     G.Run("LoadAntipersonnel", Path.Combine(Dir, "anti.txt"))
     G.Run("LoadControls")
     G.Run("LoadWorld", Path.Combine(Dir, "files", "globedat.txt"))
+    If World Is Nothing Then
+      For MI As Integer = 0 To 194 : G.Run("LoadMap", Path.Combine(Dir, "files", MI & ".qrl"), MI) : Next
+      World = G("Map")
+    End If
+    G("Map") = World.Clone
     G.Run("Init") : G.Run("InitTextures")
     For Each B In {"MapBfr:7926", "SpriteBfr:1284", "TextBfr:18900", "TimerBfr:66", "UnderBfr:64800"}
       G(B.Split(":"c)(0)) = New Direct3D.VertexBuffer(GetType(Direct3D.CustomVertex.TransformedColoredTextured), CInt(B.Split(":"c)(1)),
@@ -92,7 +99,7 @@ Public Class Game
     Try
       Return Found.First.Invoke(Form, Args)
     Catch Ex As TargetInvocationException
-      Throw Ex.InnerException
+      Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Ex.InnerException).Throw() : Throw
     End Try
   End Function
 
@@ -109,6 +116,27 @@ Public Class Game
   Public Sub Press(K As Keys)
     KeyDown(K) : KeyUp(K)
   End Sub
+
+  ''' <summary>
+  ''' Runs Form1_Load on the shipped data. Each step runs once a frame until it returns True; after
+  ''' the last one the loop is told to stop.
+  ''' </summary>
+  Public Shared Function Play(ParamArray Steps() As Func(Of Game, Boolean)) As Game
+    Dim G As New Game, N As Integer, Failure As Exception = Nothing
+    Dim T As New Timer With {.Interval = 1}
+    AddHandler T.Tick, Sub()
+                         Try
+                           If Steps(N)(G) Then N += 1
+                         Catch Ex As Exception
+                           Failure = Ex
+                         End Try
+                         If Failure IsNot Nothing OrElse N = Steps.Length Then T.Stop() : G("Running") = False
+                       End Sub
+    T.Start()
+    Application.Run(G.Form)
+    If Failure IsNot Nothing Then Throw New Exception("A step failed", Failure)
+    Return G
+  End Function
 
   Public Sub Dispose() Implements IDisposable.Dispose
     Form.Dispose()
