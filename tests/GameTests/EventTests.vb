@@ -2,7 +2,7 @@ Public Class EventTests
   <Fact>
   Public Sub AnEventTileRunsItsGuardedEventOnceAndSetsItsFlag()
     Using G = Game.Loaded()
-      G.Map(1)
+      G.Enter(1)
       Dim M(,,) As String = G("Map")
       M(90, 58, 1) = ChrW(19) : M(89, 58, 1) = ChrW(19)
       G("Self") = New Point(1776, 1160) : G("GoRight") = True

@@ -40,7 +40,7 @@ Public Class Game
     G("Self") = New Point(960, 1160)
     G("SelfLift") = CByte(255) : G("Resolute") = 1 : G("Controlling") = -1
     G("Dispmode") = Form1.DispModes.Regular
-    G.Map(0)
+    G.Enter(0)
     Return G
   End Function
 
@@ -71,9 +71,8 @@ Public Class Game
     Return N
   End Function
 
-  ''' <summary>Loads map MI from the given rows and makes it the current map.</summary>
-  Public Sub Map(MI As Integer, ParamArray Rows() As String)
-    Run("LoadMap", MapFile(Rows), MI)
+  ''' <summary>Makes map MI the current one, as a screen change into it does.</summary>
+  Public Sub Enter(MI As Integer)
     Dim W(,) As Integer = Me("WorldMapIndex")
     W(0, 0) = MI
     Me("SGV") = New Point(0, 0)

@@ -101,12 +101,12 @@ Public Class MenuTests
   Public Sub EachAreaPlaysItsMusicAndKeepsItWithinTheArea()
     Using G = Game.Loaded()
       Dim Sound As Sonic3 = G("Bbx")
-      G.Map(2)
+      G.Enter(2)
       Assert.Equal(Game.Dir & "\blockslide.mid", Sound.Mfn)
       Assert.Equal("Oddolaxis Hills and the Hotel Adagiododa", G("AreaName"))
-      G.Map(3)
+      G.Enter(3)
       Assert.True(Sound.Mfn.EndsWith("\blockslide.mid"))
-      G.Map(5)
+      G.Enter(5)
       Assert.True(Sound.Mfn.EndsWith("\thecliff.mid"))
     End Using
   End Sub

@@ -1,5 +1,42 @@
 Public Class MoveTests
   <Fact>
+  Public Sub ThePlayerWalksUntilAWallStopsHim()
+    Using G = Game.Loaded()
+      G("Self") = New Point(32, 1160) : G("GoLeft") = True
+      For I = 1 To 5 : G.Run("Movement") : Next
+      Assert.Equal(New Point(20, 1160), G("Self"))
+      Assert.Equal(0, G("SDir"))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub WalkingIntoABlockPushesItOneTile()
+    Using G = Game.Loaded()
+      Dim M(,,) As String = G("Map")
+      M(47, 58, 0) = "$0" : M(46, 58, 0) = "0"
+      G("GoLeft") = True
+      G.Run("Movement")
+      Assert.Equal("$0", G.Cell(46, 58))
+      Assert.Equal("0", G.Cell(47, 58))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ATeleportTileSendsThePlayerToItsTwin()
+    Using G = Game.Loaded()
+      Dim M(,,) As String = G("Map")
+      For X = 48 To 49 : For Y = 58 To 59 : M(X, Y, 0) = "o" : Next : Next
+      M(10, 10, 0) = "o"
+      G("Pushed") = True
+      G.Run("Movement")
+      Assert.Equal(New Point(200, 200), G("Self"))
+      G("Pushed") = True
+      G.Run("Movement")
+      Assert.Equal(New Point(200, 200), G("Self"))
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub ACurrentTileCarriesThePlayerAndAHoleFacesHimByDirection()
     Using G = Game.Loaded()
       Dim M(,,) As String = G("Map")
@@ -11,5 +48,26 @@ Public Class MoveTests
       Assert.Equal(CInt(Form1.Direction.West), G("SDir"))
       Assert.Equal(Form1.DispModes.Death, G("Dispmode"))
     End Using
+  End Sub
+
+  <Fact>
+  Public Sub AtTheScreensEdgeTheViewScrollsToTheNeighbourInGlobedat()
+    Game.Play(Function(P)
+                P.Press(Keys.Enter)
+                Dim M(,,) As String = P("Map")
+                M(118, 58, 0) = "0" : M(119, 58, 0) = "0"
+                P("Self") = New Point(2376, 1160) : P("GoRight") = True
+                Return True
+              End Function,
+              Function(P) P("Dispmode").Equals(Form1.DispModes.Scroll),
+              Function(P)
+                If Not P("Dispmode").Equals(Form1.DispModes.Regular) Then Return False
+                Assert.Equal(New Point(1, 0), P("SGV"))
+                Assert.Equal(1, P("MapID"))
+                Assert.Equal("Initializa Island", P("AreaName"))
+                Assert.Equal(New Point(20, 1160), P("Self"))
+                Assert.Equal(P("Self"), P("SavePointSelf"))
+                Return True
+              End Function)
   End Sub
 End Class
