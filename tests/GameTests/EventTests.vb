@@ -52,4 +52,19 @@ Public Class EventTests
       Assert.Equal(0, G("EventFlag"))
     End Using
   End Sub
+
+  <Fact>
+  Public Sub ADialogueEventAndAMenuChoiceAreCodedByMap()
+    Using G = Game.Loaded()
+      G.Enter(3)
+      G("Dispmode") = Form1.DispModes.TalkingTime : G("DlgTimer") = 0
+      CType(G("CusText"), String())(0) = "Hi|Event"
+      G.Press(Keys.Z)
+      Assert.Equal(1003, G("EventIndicator"))
+      Assert.Equal(Form1.DispModes.Regular, G("Dispmode"))
+      G("Dispmode") = Form1.DispModes.MenuTime : G("CusLines") = 5 : G("Cursorloc") = 0
+      G.Press(Keys.Down) : G.Press(Keys.Down) : G.Press(Keys.Down) : G.Press(Keys.Enter)
+      Assert.Equal(200 + 3 * 16 + 2, G("EventIndicator"))
+    End Using
+  End Sub
 End Class
