@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Runtime.CompilerServices
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
