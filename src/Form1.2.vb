@@ -6,11 +6,12 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' Show() is called here because Load runs before the form is shown and this handler keeps
-        ' running until quit. Without it the window would not appear in time for the game.
+        ' This handler keeps running until quit, so the window must be shown here. Where the form
+        ' already counts as visible when Load is raised, Show() alone changes nothing and the window
+        ' would never be mapped; hiding it first makes Show() map it.
         Location = Screen.PrimaryScreen.Bounds.Location
         Size = New Size(1280, 960)
-        Show() : Focus()
+        Hide() : Show() : Focus()
         ' The client area excludes the borders, and the tile stride splits it into 40 columns by
         ' 30 rows. A 1280 by 960 client would give 32 by 32.
         ScrPxWide = Me.ClientRectangle.Width

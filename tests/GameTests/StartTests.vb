@@ -5,6 +5,9 @@ Public Class StartTests
     Dim G = Game.Play(Function(P)
                         Assert.Equal(Form1.DispModes.MainMenu, P("Dispmode"))
                         Assert.True(CBool(P("Running")))
+                        ' Only a mapped window takes the keyboard: X itself is asked whether it is viewable.
+                        Dim Info As New Diagnostics.ProcessStartInfo("xwininfo", "-id " & P.Form.Handle.ToString) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                        Assert.Contains("IsViewable", Diagnostics.Process.Start(Info).StandardOutput.ReadToEnd)
                         For I As Integer = 1 To 4 : Assert.True(File.Exists(Path.Combine(Game.Dir, "S" & I & ".qls"))) : Next
                         P.Press(Keys.Down) : P.Press(Keys.Enter)
                         Assert.Equal(Form1.DispModes.ContinueScreen, P("Dispmode"))
