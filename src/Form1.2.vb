@@ -570,7 +570,7 @@ GameLoop:
                     FishKey = True
                 Else
                     CusText(0) = "There are more SFlags out there."
-                    CusLines = 1 : TextTimer = 100
+                    CusLines = 1 : TextTimer = 100 : SetupFonts()
                 End If
             ElseIf SecTick = 1300 Then
                 Dispmode = DispModes.Regular

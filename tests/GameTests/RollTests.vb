@@ -5,9 +5,22 @@ Public Class RollTests
                 P.Press(Keys.Enter)
                 P("SGV") = New Point(2, 6) : P("HasOxygenPack") = True : P.Run("MapApplyProperties")
                 Assert.Equal(104, P("MapID"))
-                P("SFlagFlags") = 4095 : P("Self") = New Point(1000, 800)
+                P("SFlagFlags") = 2047 : P("Self") = New Point(1000, 800)
                 P.Run("WarpStone")
                 Assert.Equal(Form1.DispModes.FlagRoll, P("Dispmode"))
+                P("SecTick") = 1199
+                Return True
+              End Function,
+              Function(P)
+                If Not P("Dispmode").Equals(Form1.DispModes.Regular) Then Return False
+                Assert.False(CBool(P("FishKey")))
+                ' The text drawn is the one SetupFonts put in the text buffer: each character's first corner.
+                Dim Data() As Direct3D.CustomVertex.TransformedColoredTextured = CType(P("TextBfr"), Direct3D.VertexBuffer).Lock(0, Direct3D.LockFlags.None)
+                Dim Shown As String = ""
+                For I = 0 To 31 : Shown &= ChrW(CInt(Data(6 * I).Tv * 16) * 16 + CInt(Data(6 * I).Tu * 16)) : Next
+                Assert.Equal("There are more SFlags out there.", Shown)
+                P("SFlagFlags") = 4095
+                P.Run("WarpStone")
                 P("SecTick") = 1199
                 Return True
               End Function,
