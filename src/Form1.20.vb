@@ -100,9 +100,10 @@ Partial Public Class Form1
 
             If JumpCooldown = 0 Then
                 KeyPressHandling(GoLeft, GoUp, GoRight, GoDown, True)
-                If MotorFuel > 0 Then
+                ' Once a step has begun the scroll, the frame's further bike steps stay put.
+                If MotorFuel > 0 AndAlso Dispmode <> DispModes.Scroll Then
                     KeyPressHandling(GoLeft, GoUp, GoRight, GoDown, True)
-                    KeyPressHandling(GoLeft, GoUp, GoRight, GoDown, True)
+                    If Dispmode <> DispModes.Scroll Then KeyPressHandling(GoLeft, GoUp, GoRight, GoDown, True)
                 End If
             Else
                 KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False)

@@ -130,8 +130,14 @@ Public Class Game
                          End Try
                          If Failure IsNot Nothing OrElse N = Steps.Length Then T.Stop() : G("Running") = False
                        End Sub
+    ' An exception that ends Form1_Load ends the game loop: the test fails rather than waits.
+    Dim Died As Threading.ThreadExceptionEventHandler = Sub(S, E)
+                                                          Failure = E.Exception : G("Running") = False : G.Form.Close()
+                                                        End Sub
+    AddHandler Application.ThreadException, Died
     T.Start()
     Application.Run(G.Form)
+    RemoveHandler Application.ThreadException, Died
     If Failure IsNot Nothing Then Throw New Exception("A step failed", Failure)
     Return G
   End Function

@@ -70,4 +70,28 @@ Public Class MoveTests
                 Return True
               End Function)
   End Sub
+  <Fact>
+  Public Sub TheMotorbikeRidesIntoTheEastAndSouthEdgesFromEveryStartOffset()
+    Dim Steps As New List(Of Func(Of Game, Boolean))
+    For Each East In {True, False}
+      For Offset = 4 To 12 Step 4
+        Dim Start = If(East, New Point(2380 - Offset, 1160), New Point(960, 1780 - Offset))
+        Steps.Add(Function(P)
+                    If P("Dispmode").Equals(Form1.DispModes.MainMenu) Then P.Press(Keys.Enter)
+                    Dim M(,,) As String = P("Map")
+                    M(118, 58, 0) = "0" : M(119, 58, 0) = "0" : M(48, 88, 0) = "0" : M(48, 89, 0) = "0"
+                    P("SGV") = New Point(0, 0) : P.Run("MapApplyProperties")
+                    P("Self") = Start : P("MotorFuel") = 240 : P("GoRight") = East : P("GoDown") = Not East
+                    Return True
+                  End Function)
+        Steps.Add(Function(P) P("Dispmode").Equals(Form1.DispModes.Scroll))
+        Steps.Add(Function(P)
+                    If Not P("Dispmode").Equals(Form1.DispModes.Regular) Then Return False
+                    Assert.Equal(If(East, New Point(1, 0), New Point(0, 1)), P("SGV"))
+                    Return True
+                  End Function)
+      Next
+    Next
+    Game.Play(Steps.ToArray)
+  End Sub
 End Class
