@@ -28,6 +28,7 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
                 If Cursorloc = 0 Then
                     'New Game
+                    Call MapApplyProperties()
                     Dispmode = DispModes.Regular
                     Tick = 0
                     ' The tune starts only when a different file is playing, so it is not

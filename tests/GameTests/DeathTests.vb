@@ -2,11 +2,7 @@ Public Class DeathTests
   <Fact>
   Public Sub RetryRespawnsAtTheSavePointWithChangedMapsReloaded()
     Game.Play(Function(P)
-                P.Press(Keys.Enter) : P.Press(Keys.R)
-                Return True
-              End Function,
-              Function(P) P("Dispmode").Equals(Form1.DispModes.Regular),
-              Function(P)
+                P.Press(Keys.Enter)
                 Dim M(,,) As String = P("Map")
                 M(52, 52, 0) = "^"
                 P("SavePointSelf") = New Point(300, 300) : P("Self") = New Point(600, 600)
