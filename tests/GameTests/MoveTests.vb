@@ -70,6 +70,7 @@ Public Class MoveTests
                 Return True
               End Function)
   End Sub
+
   <Fact>
   Public Sub TheMotorbikeRidesIntoTheEastAndSouthEdgesFromEveryStartOffset()
     Dim Steps As New List(Of Func(Of Game, Boolean))
