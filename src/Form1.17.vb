@@ -188,7 +188,7 @@ Partial Public Class Form1
                                     If GenCollDet(ABCDs, Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
                                         Darksiders(Idx1).Y += 4
                                         Darksiders(Idx1).Bonus = 1
-                                    ElseIf DownCollDet(Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
+                                    ElseIf UpCollDet(Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
                                         Darksiders(Idx1).Y += 4
                                         Darksiders(Idx1).Bonus = 1
                                     End If
@@ -242,7 +242,7 @@ Partial Public Class Form1
                                 Darksiders(Idx1).Y -= 4
                                 If GenCollDet(ABCDs, Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
                                     Darksiders(Idx1).Y += 4
-                                ElseIf DownCollDet(Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
+                                ElseIf UpCollDet(Darksiders(Idx1).X, Darksiders(Idx1).Y, 20) Then
                                     Darksiders(Idx1).Y += 4
                                 End If
                             ElseIf Darksiders(Idx1).Drxn = 2 Then

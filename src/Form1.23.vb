@@ -313,7 +313,7 @@ Partial Public Class Form1
 
             Case 111
                 BeastSet = 2
-                Beasts(0) = New Point(8400 + 60 * Math.Cos(Tick / 32), 540 + 80 * Math.Sin(Tick / 32))
+                Beasts(0) = New Point(840 + 60 * Math.Cos(Tick / 32), 540 + 80 * Math.Sin(Tick / 32))
                 Beasts(1) = New Point(840 + 60 * Math.Sin(Tick / 10) * Math.Sin(Tick / 80), 880 + 60 * Math.Cos(Tick / 10) * Math.Sin(Tick / 80))
                 Beasts(2) = New Point(Beasts(1).X + 20, 1040 + 80 * Math.Cos(Tick / 10) * Math.Sin(Tick / 80))
 

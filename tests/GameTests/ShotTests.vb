@@ -22,4 +22,30 @@ Public Class ShotTests
       Assert.Equal(8, D(0).Bonus And 56)
     End Using
   End Sub
+
+  <Fact>
+  Public Sub DarksidersOfLevelsFiveAndSixStopBelowAWallThatBlocksTheWayUp()
+    For Each Level In {5, 6}
+      Using G = Game.Loaded()
+        Dim M(,,) As String = G("Map")
+        M(48, 59, 0) = "u"
+        Dim D() As Form1.Darksider = G("Darksiders")
+        D(0) = New Form1.Darksider(48, 60, 0, "S"c, Level)
+        D(0).Bonus = 0
+        G.Run("MapApplyProperties")
+        For I = 1 To 3 : G.Run("HandleDarkside") : Next
+        Assert.Equal(1200, D(0).Y)
+      End Using
+    Next
+  End Sub
+
+  <Fact>
+  Public Sub TheBeastsOfMap111MoveWithinTheMap()
+    Using G = Game.Loaded()
+      G.Enter(111)
+      G.Run("BeastPsn")
+      Dim B() As Point = G("Beasts")
+      Assert.InRange(B(0).X, 0, 2400)
+    End Using
+  End Sub
 End Class
