@@ -70,10 +70,9 @@ Partial Public Class Form1
             ElseIf e.KeyCode = Keys.Delete Then
                 If ControlCursorloc < 4 Then
                     ' Delete first copies the slot to Deleted.qls, replacing any earlier copy,
-                    ' then SaveGame writes the current state into the slot. File.Copy throws
-                    ' FileNotFoundException if the slot file does not exist, and then the slot is
-                    ' not written.
-                    System.IO.File.Copy(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls", Application.StartupPath + "\Deleted.qls", True)
+                    ' then SaveGame writes the current state into the slot. A slot file that is
+                    ' missing has nothing to copy, and the slot is still written.
+                    If System.IO.File.Exists(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls") Then System.IO.File.Copy(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls", Application.StartupPath + "\Deleted.qls", True)
                     SaveGame(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls")
                 End If
             End If

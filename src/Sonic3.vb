@@ -23,9 +23,11 @@ Public Class Sonic3
   Private DS As Device, Trx() As SecondaryBuffer
   Public Sub PlayWave(ByVal Filename As String, ByVal Trxnum As Integer, 
                       ByVal PlayBool As Boolean)
-    ' This loads the file into a new buffer that replaces whatever was in the slot. Trxnum must be
-    ' within Trx.
+    ' This loads the file into a new buffer that replaces whatever was in the slot, which is
+    ' released first, and gives it the wave volume. Trxnum must be within Trx.
+    If Trx(Trxnum) IsNot Nothing Then Trx(Trxnum).Dispose()
     Trx(Trxnum) = New SecondaryBuffer(Filename, DS)
+    Trx(Trxnum).Volume = (WaveVol - 100) * 100
     If PlayBool = True Then Trx(Trxnum).Play(0, BufferPlayFlags.Default)
   End Sub
   Public Sub PlayWave(ByVal Trxnum As Integer, ByVal PlayBool As Boolean)
@@ -41,7 +43,9 @@ Public Class Sonic3
   End Sub
   Public Sub PlayWaveLoop(ByVal Filename As String, ByVal Trxnum As Integer, _
                           ByVal PlayBool As Boolean)
+    If Trx(Trxnum) IsNot Nothing Then Trx(Trxnum).Dispose()
     Trx(Trxnum) = New SecondaryBuffer(Filename, DS)
+    Trx(Trxnum).Volume = (WaveVol - 100) * 100
     If PlayBool = True Then Trx(Trxnum).Play(0, BufferPlayFlags.Looping)
   End Sub
   Public Sub PlayWaveLoop(ByVal trxnum As Integer, ByVal PlayBool As Boolean)
@@ -95,7 +99,7 @@ Public Class Sonic3
     If Percent > 100 Then WaveVol = 100 Else If Percent < 0 Then WaveVol = 0 _
     Else WaveVol = Percent
     ' DirectSound volume is in hundredths of a decibel, so 80 percent gives -2000 and 100 gives 0.
-    J = (Percent - 100) * 100
+    J = (WaveVol - 100) * 100
     For I = 0 To Trx.GetUpperBound(0)
       If Trx(I) IsNot Nothing Then Trx(I).Volume = J
     Next
@@ -105,7 +109,7 @@ Public Class Sonic3
       If Percent > 100 Then MusicVol = 100 Else If Percent < 0 Then MusicVol = 0 _
       Else MusicVol = Percent
       ' For example, 80 percent gives -200.
-      Dim I As Integer = (Percent - 100) * 10
+      Dim I As Integer = (MusicVol - 100) * 10
       If Bbx Is Nothing = False Then Bbx.Volume = I
       Return True
     Catch ex As Exception

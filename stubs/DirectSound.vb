@@ -28,5 +28,7 @@ Namespace Microsoft.DirectX.DirectSound
     End Sub
     Public Sub SetCurrentPosition(ByVal Position As Integer)
     End Sub
+    Public Sub Dispose()
+    End Sub
   End Class
 End Namespace

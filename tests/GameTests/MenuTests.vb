@@ -63,6 +63,9 @@ Public Class MenuTests
       Assert.Contains(Environment.NewLine & "300" & Environment.NewLine, File.ReadAllText(Path.Combine(Game.Dir, "Deleted.qls")))
       G.Run("LoadGame", Slot)
       Assert.Equal(0, G("Score"))
+      File.Delete(Game.Dir & "\S3.qls")
+      G.Press(Keys.Down) : G.Press(Keys.Delete)
+      Assert.True(File.Exists(Game.Dir & "\S3.qls"))
     End Using
   End Sub
 
@@ -108,6 +111,22 @@ Public Class MenuTests
       Assert.True(Sound.Mfn.EndsWith("\blockslide.mid"))
       G.Enter(5)
       Assert.True(Sound.Mfn.EndsWith("\thecliff.mid"))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub VolumesAreKeptWithinRangeAndAWaveLoadedLaterTakesIt()
+    Using G = Game.Loaded()
+      Dim Sound As Sonic3 = G("Bbx")
+      Const Flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+      G.Enter(5)
+      Sound.SetMusicVolume(150)
+      Assert.Equal(0, CType(GetType(Sonic3).GetProperty("Bbx", Flags).GetValue(Sound), AudioVideoPlayback.Audio).Volume)
+      Sound.SetWaveVolume(-20)
+      Sound.PlayWave(Path.Combine(Game.Dir, "files", "plug.wav"), 3, False)
+      Dim Trx() As DirectSound.SecondaryBuffer = GetType(Sonic3).GetField("Trx", Flags).GetValue(Sound)
+      Assert.Equal(-10000, Trx(0).Volume)
+      Assert.Equal(-10000, Trx(3).Volume)
     End Using
   End Sub
 End Class
