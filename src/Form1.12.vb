@@ -12,10 +12,11 @@ Partial Public Class Form1
     Private Sub LoadGame(ByVal FN As String)
         Dim i As Integer
         Dim line As String
-        ' StreamReader with only a path detects a byte order mark and otherwise decodes as UTF-8.
-        ' A relative FN resolves against the process's current directory, not the executable's
-        ' folder. A missing file throws here, before any game state is touched.
-        Dim read As New System.IO.StreamReader(FN)
+        ' ReadAllText detects a byte order mark and otherwise decodes as UTF-8, and closes the file
+        ' before any line is parsed. A relative FN resolves against the process's current
+        ' directory, not the executable's folder. A missing file throws here, before any game
+        ' state is touched.
+        Dim read As New System.IO.StringReader(System.IO.File.ReadAllText(FN))
         ' ReadLine strips the trailing CR/LF and returns Nothing once the file is exhausted.
         ' Integer.Parse and Boolean.Parse throw on Nothing, so a save that is too short fails at
         ' the first numeric or flag field it runs out on.
@@ -1049,8 +1050,6 @@ Partial Public Class Form1
         ' This is the last value read. Any extra lines after it are ignored, so a longer file
         ' loads without error even if its tail would have meant something.
         Map(109, 72, MM) = line
-        ' Close releases the file only on this path. If a parse above throws, execution never
-        ' reaches this line.
         read.Close()
         ' The restart point is set last, from the freshly loaded position. A failed load therefore
         ' leaves the previous restart point in place, and a successful one makes a restart return

@@ -324,6 +324,7 @@ Partial Public Class Form1
                                     Q = RNG.NextDouble * 3.14
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(5 * Math.Sin(Q)), CSng(5 * Math.Cos(Q)))
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(-5 * Math.Sin(Q)), CSng(-5 * Math.Cos(Q)))
+                                    Antipersonnels(I).Y -= 5
                                     Antipersonnels(I).Bonus = 3
                                 ElseIf Antipersonnels(I).Y > DBORDER Then
                                     Antipersonnels(I).Y -= 5

@@ -172,7 +172,7 @@ Partial Public Class Form1
 			' The walk stops at the first entry whose MI is above MapID. Only the run from the
 			' hook up to that point is reached, so Darksiders must be ordered by MI for later
 			' matches to be drawn.
-			While i <= DARKSIDERMAX And Darksiders(i).MI <= MapID										' DARKSIDER OPTIMIZATION
+			While i <= DARKSIDERMAX AndAlso Darksiders(i).MI <= MapID										' DARKSIDER OPTIMIZATION
 				If Darksiders(i).Activated = True Then
 					' Darksiders use texture row 0.125 to 0.25, with Drxn as the column.
 					MapVs(t) = New CustomVertex.TransformedColoredTextured( _
@@ -196,7 +196,7 @@ Partial Public Class Form1
 		' Same walk as for Darksiders, up to index LIGHTSIDERMAX, using texture row 0.25 to 0.375.
 		If LightsideIndexHook > -1 Then
 			i = LightsideIndexHook
-			While i <= LIGHTSIDERMAX And Lightsiders(i).MI <= MapID										' LIGHTSIDER OPTIMIZATION
+			While i <= LIGHTSIDERMAX AndAlso Lightsiders(i).MI <= MapID										' LIGHTSIDER OPTIMIZATION
 				If Lightsiders(i).Activated = True Then
 					MapVs(t) = New CustomVertex.TransformedColoredTextured( _
 						((Lightsiders(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Lightsiders(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Lightsiders(i).Drxn / 16, 0.25)

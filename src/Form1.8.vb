@@ -141,6 +141,7 @@ Partial Public Class Form1
         Data(3) = New CustomVertex.TransformedColoredTextured(16 * 80, 16 * 60, 40.0F, 1, &HFFFFFFFF, 1, 1) ' right bottom
         Data(4) = Data(2)
         Data(5) = Data(1)
+        TextVertices = 6
 
         For textline = 0 To Math.Min(MY, DialogueText.Length - 1) Step 1
             textchar = Convert.ToInt32(DialogueText(textline))
