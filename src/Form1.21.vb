@@ -72,8 +72,9 @@ Partial Public Class Form1
                     ' Delete first copies the slot to Deleted.qls, replacing any earlier copy,
                     ' then SaveGame writes the current state into the slot. A slot file that is
                     ' missing has nothing to copy, and the slot is still written.
-                    If System.IO.File.Exists(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls") Then System.IO.File.Copy(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls", Application.StartupPath + "\Deleted.qls", True)
-                    SaveGame(Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls")
+                    Dim Slot As String = Application.StartupPath + "\S" + (ControlCursorloc + 1).ToString + ".qls"
+                    If System.IO.File.Exists(Slot) Then System.IO.File.Copy(Slot, Application.StartupPath + "\Deleted.qls", True)
+                    SaveGame(Slot)
                 End If
             End If
         ElseIf Dispmode = DispModes.ControlSetup Then
