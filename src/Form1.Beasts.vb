@@ -134,7 +134,7 @@ Partial Public Class Form1
                 BeastSet = 1
                 If MoverReset Then _
                     MoverReset = False : _
-                        Beasts(13) = New Point(DBORDER, 960) : BeastDirs(13) = 3 : _
+                        Beasts(13) = New Point(1780, 960) : BeastDirs(13) = 3 : _
                         Beasts(14) = New Point(1960, 960) : BeastDirs(14) = 3
             Case 78
                 BeastSet = 1
@@ -487,10 +487,10 @@ Partial Public Class Form1
                 If MoverReset Or CarReset Then _
                     MoverReset = False : _
                     CarReset = False : _
-                        Beasts(12) = New Point(1040, SHUTTERSPEED) : BeastDirs(12) = 2 : _
+                        Beasts(12) = New Point(1040, 300) : BeastDirs(12) = 2 : _
                         Beasts(13) = New Point(1040, 380) : BeastDirs(13) = 2 : _
                         Beasts(14) = New Point(1040, 460) : BeastDirs(14) = 2 : _
-                        Beasts(GY) = New Point(1040, 600) : BeastDirs(GY) = 2 : _
+                        Beasts(11) = New Point(1040, 600) : BeastDirs(11) = 2 : _
                         Beasts(15) = New Point(260, 120) : BeastDirs(15) = 2 : _
                         Beasts(16) = New Point(660, 120) : BeastDirs(16) = 2
                 Beasts(0) = New Point(600 + 60 * Math.Sin(Tick / 30), 280)
@@ -577,7 +577,7 @@ Partial Public Class Form1
         ' Movers step 5 pixels per call in direction 0 left, 1 up, 2 right, 3 down. On a border, a
         ' "`" tile or a collision, they step back and turn to (dir + 1) Mod 4, always the same way
         ' round: left, up, right, down, left. A slot with X at or below 0 doesn't move.
-        For a As Byte = CARSPEED To 14
+        For a As Byte = 10 To 14
             If Beasts(a).X > 0 Then
                 Select Case BeastDirs(a)
                     Case 0

@@ -450,7 +450,7 @@ Partial Public Class Form1
                         End If
                     ElseIf Bullets(I).Element = BulletElement.Metawave Then
                         ' Metawave collision detection
-                        If Bullets(I).Tick <= BULLETFLIGHTTIME - 26 Then ' Metawave has run out of time
+                        If Bullets(I).Tick <= BULLETFLIGHTTIME - METAFLIGHTTIME Then ' Metawave has run out of time
                             Bullets(I).Activated = False ' Disintegrate wave
                         Else
                             ' Only matters if the wave has actually hit a water wave block
@@ -679,7 +679,7 @@ Partial Public Class Form1
                         If Bullets(I).Drxn = Direction.West Then
                             ' A West-moving boxedwave becomes a shockwave once it reaches the
                             ' player's X. It heads North when its Y is greater than the player's
-                            ' and South otherwise. Tick = SHUTTERSPEED lets the Tick = 0 test
+                            ' and South otherwise. Tick = 300 lets the Tick = 0 test
                             ' above end it 300 frames later. Only West and East boxedwaves
                             ' convert.
                             If Bullets(I).X <= Self.X Then
@@ -687,10 +687,10 @@ Partial Public Class Form1
                                 Bullets(I).Element = BulletElement.Shockwave
                                 If Bullets(I).Y > Self.Y Then
                                     Bullets(I).Drxn = Direction.North
-                                    Bullets(I).Tick = SHUTTERSPEED
+                                    Bullets(I).Tick = 300
                                 Else
                                     Bullets(I).Drxn = Direction.South
-                                    Bullets(I).Tick = SHUTTERSPEED
+                                    Bullets(I).Tick = 300
                                 End If
                             End If
                         ElseIf Bullets(I).Drxn = Direction.East Then
@@ -699,10 +699,10 @@ Partial Public Class Form1
                                 Bullets(I).Element = BulletElement.Shockwave
                                 If Bullets(I).Y > Self.Y Then
                                     Bullets(I).Drxn = Direction.North
-                                    Bullets(I).Tick = SHUTTERSPEED
+                                    Bullets(I).Tick = 300
                                 Else
                                     Bullets(I).Drxn = Direction.South
-                                    Bullets(I).Tick = SHUTTERSPEED
+                                    Bullets(I).Tick = 300
                                 End If
                             End If
                         End If
@@ -769,7 +769,7 @@ Partial Public Class Form1
                                                     StarSplash(StarIndex) = New PointF(Darksiders(J).X, Darksiders(J).Y)
                                                     StarVelocity(StarIndex) = New PointF(Math.Cos(Tick + StarIndex), Math.Sin(Tick + StarIndex))
                                                 Next
-                                                StarTimer = CHARACTERCOUNT ' Particle timer
+                                                StarTimer = 90 ' Particle timer
                                             End If
                                         End If
                                     End If
@@ -796,9 +796,9 @@ Partial Public Class Form1
                                                     Bbx.PlayWave(Sounds.Explosion, True)
                                                     Antipersonnels(J).Activated = False
                                                     ' The win tile goes into the cell under the enemy,
-                                                    ' offset by CARSPEED, e.g. X 95, Y 41 gives cell (5,
+                                                    ' offset by 10, e.g. X 95, Y 41 gives cell (5,
                                                     ' 2).
-                                                    Map((Antipersonnels(J).X + CARSPEED) \ 20, (Antipersonnels(J).Y + CARSPEED) \ 20, MapID) = Antipersonnels(J).WinTile
+                                                    Map((Antipersonnels(J).X + 10) \ 20, (Antipersonnels(J).Y + 10) \ 20, MapID) = Antipersonnels(J).WinTile
                                                 End If
                                             End If
                                         End If

@@ -93,10 +93,10 @@ Partial Public Class Form1
                                 If Tick Mod 256 = 1 Then ShootDarksiderBullet(Idx1)
                             End If
                         ElseIf Darksiders(Idx1).GeniusLevel = 2 Then
-                            ' Level 2 stands still, re-aims every SCRTLHGT (30) ticks and fires
+                            ' Level 2 stands still, re-aims every 30 ticks and fires
                             ' when the player is under 100 px away on either axis, that is, inside
                             ' a 199 px band.
-                            If Tick Mod SCRTLHGT = 1 Then
+                            If Tick Mod 30 = 1 Then
                                 If Self.Y > (Darksiders(Idx1).Y - Self.X + Darksiders(Idx1).X) Then Tmp1 = 1 Else Tmp1 = 0
                                 If Self.Y > (Darksiders(Idx1).Y + Self.X - Darksiders(Idx1).X) Then
                                     If Tmp1 = 1 Then Darksiders(Idx1).Drxn = 3 Else Darksiders(Idx1).Drxn = 0
@@ -134,7 +134,7 @@ Partial Public Class Form1
                             Else
                                 Darksiders(Idx1).Drxn = 0
                             End If
-                            If Tick Mod CHARACTERCOUNT = 45 Then
+                            If Tick Mod 90 = 45 Then
                                 If Darksiders(Idx1).Y = Self.Y Then ShootDarksiderBullet(Idx1)
                             End If
                         ElseIf Darksiders(Idx1).GeniusLevel = 4 Then
@@ -160,7 +160,7 @@ Partial Public Class Form1
                             Else
                                 Darksiders(Idx1).Drxn = 1
                             End If
-                            If Tick Mod CHARACTERCOUNT = 45 Then
+                            If Tick Mod 90 = 45 Then
                                 If Self.X = Darksiders(Idx1).X Then ShootDarksiderBullet(Idx1)
                             End If
                         ElseIf Darksiders(Idx1).GeniusLevel = 5 Then
@@ -457,13 +457,13 @@ Partial Public Class Form1
                                 Darksiders(Idx1).Drxn = (Darksiders(Idx1).Drxn + 2) Mod 4
                                 Darksiders(Idx1).Bonus = (Darksiders(Idx1).Bonus And &H3FFC7) Or 32
                             ElseIf (Darksiders(Idx1).Bonus And 56) = 32 Then
-                                ' Scan from the unit's tile, taken at its position plus CARSPEED
+                                ' Scan from the unit's tile, taken at its position plus 10
                                 ' (half of a 20 px tile). Example: X = 47 gives (47 + 10) \ 20 =
                                 ' 2. Facing follows the larger offset as in state 16, while Tmp3
                                 ' picks the smaller-offset axis as in state 8.
                                 Tmp1 = Darksiders(Idx1).Bonus And 7
-                                Tmp = (Darksiders(Idx1).X + CARSPEED) \ 20
-                                Tmp2 = (Darksiders(Idx1).Y + CARSPEED) \ 20
+                                Tmp = (Darksiders(Idx1).X + 10) \ 20
+                                Tmp2 = (Darksiders(Idx1).Y + 10) \ 20
                                 If Tmp1 = 0 OrElse Tmp1 = 7 Then
                                     Darksiders(Idx1).Drxn = 2
                                 ElseIf Tmp1 = 1 OrElse Tmp1 = 2 Then

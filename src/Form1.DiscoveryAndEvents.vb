@@ -123,11 +123,11 @@ Partial Public Class Form1
             Case 0
                 EventIndicator = 1
             Case 1
-                If X = MY Then
+                If X = 89 Then
                     If (EventFlag And &H1) = 0 Then EventIndicator = 2
-                ElseIf X < HIGHJUMPMAX AndAlso (SFlagFlags And &H1) <> 0 Then
+                ElseIf X < 25 AndAlso (SFlagFlags And &H1) <> 0 Then
                     EventIndicator = 3
-                ElseIf X > CHARACTERCOUNT Then
+                ElseIf X > 90 Then
                     EventIndicator = 4
                 End If
             Case 2
@@ -137,7 +137,7 @@ Partial Public Class Form1
                     If (EventFlag And &H4) = 0 Then EventIndicator = 6
                 End If
             Case 3
-                If Y = CARSPEED Then
+                If Y = 10 Then
                     If (EventFlag And &H8) = 0 Then EventIndicator = 7
                 ElseIf Y = 37 Then
                     If (EventFlag And &H10) = 0 Then EventIndicator = 8
@@ -216,7 +216,7 @@ Partial Public Class Form1
                 End If
             Case 73
                 ' Darksiders must have at least 33 elements for this check.
-                If X = CHARACTERCOUNT AndAlso (SFlagFlags And &H20) = 0 Then EventIndicator = 41 Else If X = 97 AndAlso Not Darksiders(32).Activated Then EventIndicator = 42
+                If X = 90 AndAlso (SFlagFlags And &H20) = 0 Then EventIndicator = 41 Else If X = 97 AndAlso Not Darksiders(32).Activated Then EventIndicator = 42
             Case 74
                 If X = 103 AndAlso Jetpacks = 0 Then
                     EventIndicator = 43
@@ -233,7 +233,7 @@ Partial Public Class Form1
                 ElseIf X = 62 AndAlso (SFlagFlags And &H20) = 0 AndAlso (EventFlag And &H400) = 0 AndAlso Passes = 0 Then
                     EventIndicator = 49
                 ElseIf X = 116 AndAlso HasFreezebeam AndAlso Not HasIceBoots AndAlso Y < 55 Then
-                    EventIndicator = LIGHTSIDERMAX
+                    EventIndicator = 50
                 ElseIf X = 100 Then
                     ' Red keys only matter when the first condition fails, so the Ice Boots test
                     ' takes priority.
@@ -257,9 +257,9 @@ Partial Public Class Form1
                 ' The X thresholds are tested in ascending order, so the first range that fits
                 ' wins. With X = 27, the result is 58 when Ice Boots are missing and SFlag 6 is
                 ' clear; otherwise it falls through to 59.
-                If X < HIGHJUMPMAX AndAlso Not HasIceBoots AndAlso (SFlagFlags And &H20) = 0 Then
+                If X < 25 AndAlso Not HasIceBoots AndAlso (SFlagFlags And &H20) = 0 Then
                     EventIndicator = 57
-                ElseIf X < SCRTLHGT AndAlso Not HasIceBoots AndAlso (SFlagFlags And &H20) = 0 Then
+                ElseIf X < 30 AndAlso Not HasIceBoots AndAlso (SFlagFlags And &H20) = 0 Then
                     EventIndicator = 58
                 ElseIf X < 33 Then
                     EventIndicator = 59
@@ -288,7 +288,7 @@ Partial Public Class Form1
             Case 94
                 EventIndicator = 76
             Case 96
-                If Y = 15 AndAlso Bombs = 0 Then EventIndicator = 77 Else If Y = SCRTLHGTEX AndAlso (EventFlag And &H40000) <> 0 Then EventIndicator = 78
+                If Y = 15 AndAlso Bombs = 0 Then EventIndicator = 77 Else If Y = 29 AndAlso (EventFlag And &H40000) <> 0 Then EventIndicator = 78
             Case 97
                 If Y = 15 Then EventIndicator = 79 Else If Y = 22 Then EventIndicator = 80 Else EventIndicator = 81
             Case 98
@@ -305,7 +305,7 @@ Partial Public Class Form1
                 EventIndicator = 88
             Case 132
                 ' Any Y of 45 or more, not just one row, gives event 90.
-                If Y < 45 Then EventIndicator = MY Else EventIndicator = CHARACTERCOUNT
+                If Y < 45 Then EventIndicator = 89 Else EventIndicator = 90
             Case 139
                 EventIndicator = 91
             Case 143
@@ -323,7 +323,7 @@ Partial Public Class Form1
             Case 166
                 ' X = 84 gives 98 regardless of Motorwheels. The other two positions require no
                 ' motorwheel held.
-                If X = 84 Then EventIndicator = 98 Else If X = 69 AndAlso Motorwheels = 0 Then EventIndicator = 99 Else If X = METAFLIGHTTIME AndAlso Motorwheels = 0 Then EventIndicator = 100
+                If X = 84 Then EventIndicator = 98 Else If X = 69 AndAlso Motorwheels = 0 Then EventIndicator = 99 Else If X = 26 AndAlso Motorwheels = 0 Then EventIndicator = 100
             Case 170
                 ' SFlag 12 takes precedence, so Hourglass is consulted only before that flag is
                 ' found.

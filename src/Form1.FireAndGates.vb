@@ -231,7 +231,7 @@ Partial Public Class Form1
         ElseIf Z = 240 Then
             OldStuff = "ñC"
             NewStuff = ChrW(&H18)
-        ElseIf Z = SHUTTERSPEED Then
+        ElseIf Z = 300 Then
             OldStuff = "ñB"
             NewStuff = ChrW(&H19)
         ElseIf Z = 360 Then

@@ -36,8 +36,8 @@ Partial Public Class Form1
         Saudi(7) = Application.StartupPath & "\files\unloc.wav"
         Saudi(8) = Application.StartupPath & "\files\whp.wav"
         Saudi(9) = Application.StartupPath & "\files\argh.wav"
-        Saudi(CARSPEED) = Application.StartupPath & "\files\augh.wav"
-        Saudi(GY) = Application.StartupPath & "\files\aghh.wav"
+        Saudi(10) = Application.StartupPath & "\files\augh.wav"
+        Saudi(11) = Application.StartupPath & "\files\aghh.wav"
         Saudi(12) = Application.StartupPath & "\files\egh.wav"
         Saudi(13) = Application.StartupPath & "\files\ogh.wav"
         Saudi(14) = Application.StartupPath & "\files\ugh.wav"
@@ -47,8 +47,8 @@ Partial Public Class Form1
         Saudi(18) = Application.StartupPath & "\files\picpic.wav"
         Saudi(19) = Application.StartupPath & "\files\ahhh.wav"
         Bbx = New Sonic3(Me.Handle, Saudi)
-        Bbx.SetMusicVolume(CARSPEED)
-        Bbx.SetWaveVolume(CHARACTERCOUNT)
+        Bbx.SetMusicVolume(10)
+        Bbx.SetWaveVolume(90)
 
         Bbx.PlayWave(16, True)
 
@@ -70,7 +70,7 @@ Partial Public Class Form1
         Next
         ' The save point starts at the spawn, so a death before any screen change returns here.
         Self = New Point(960, 1160) : SGV = New Point(0, 0)
-        Pyramid.X = SCRTLHGT : Pyramid.Y = CHARLINECOUNT
+        Pyramid.X = 30 : Pyramid.Y = 35
         Controlling = -1
         MapID = 0
         SavePointSelf = Self : SavePointSGV = SGV
@@ -182,7 +182,7 @@ GameLoop:
                 For a = 0 To 8
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
-                    SAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                    SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     StarTimer -= 1
                 Next
             End If
@@ -198,7 +198,7 @@ GameLoop:
                     Else
                         CloudSplash(a).X += CloudVelocity(a).X
                         CloudSplash(a).Y += CloudVelocity(a).Y
-                        CloudAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                        CloudAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     End If
 
                 End If
@@ -212,7 +212,7 @@ GameLoop:
                     Else
                         DustSplash(a).X += DustVelocity(a).X
                         DustSplash(a).Y += DustVelocity(a).Y
-                        DustAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                        DustAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     End If
 
                 End If
@@ -225,7 +225,7 @@ GameLoop:
                     Else
                         SparkSplash(a).X += SparkVelocity(a).X
                         SparkSplash(a).Y += SparkVelocity(a).Y
-                        SparkAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                        SparkAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     End If
 
                 End If
@@ -260,8 +260,8 @@ GameLoop:
                 CusText(4) = "        * CONTROLS"
             End If
 
-            ' In the menus, Tick wraps to 0 once past SCRTLWIDE.
-            If Tick > SCRTLWIDE Then Tick = 0
+            ' In the menus, Tick wraps to 0 once past 40.
+            If Tick > 40 Then Tick = 0
             CusLines = 5 : SetupFonts()
             RenderMenu(FXN)
         ElseIf Dispmode = DispModes.TalkingTime Then
@@ -283,8 +283,8 @@ GameLoop:
             CusText(7) = "  SHOW STATUS " & DisplayKey.ToString
             CusText(8) = "  FIRE " & ShootKey.ToString
             CusText(9) = "  CHANGE WEAPON " & ChangeKey.ToString
-            CusText(CARSPEED) = "  DESTROY BULLETS " & DestroyKey.ToString
-            CusText(GY) = "  USE BOMB " & BombKey.ToString
+            CusText(10) = "  DESTROY BULLETS " & DestroyKey.ToString
+            CusText(11) = "  USE BOMB " & BombKey.ToString
             CusText(12) = "  USE MOTORBIKE " & MotorbikeKey.ToString
             CusText(13) = "  USE JETPACK " & JetpackKey.ToString
             CusText(14) = "  < BACK TO MAIN MENU"
@@ -292,7 +292,7 @@ GameLoop:
             ' least one character. Rows 2 to 14 are filled above, so ControlCursorloc must stay 0
             ' to 12.
             CusText(ControlCursorloc + 2) = "*" & CusText(ControlCursorloc + 2).Substring(1)
-            If Tick > SCRTLWIDE Then Tick = 0
+            If Tick > 40 Then Tick = 0
             CusLines = 15 : SetupFonts()
             RenderMenu(FXN)
         ElseIf Dispmode = DispModes.ContinueScreen Then
@@ -308,7 +308,7 @@ GameLoop:
             CusText(6) = "  < BACK TO MAIN MENU"
             ' Here ControlCursorloc must stay 0 to 4 to mark rows 2 to 6.
             CusText(ControlCursorloc + 2) = "*" & CusText(ControlCursorloc + 2).Substring(1)
-            If Tick > SCRTLWIDE Then Tick = 0
+            If Tick > 40 Then Tick = 0
             CusLines = 7 : SetupFonts()
             RenderMenu(FXN)
         ElseIf Dispmode = DispModes.Death Then
@@ -316,7 +316,7 @@ GameLoop:
                 For a = 0 To 8
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
-                    SAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                    SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     StarTimer -= 1
                 Next
             End If
@@ -349,7 +349,7 @@ GameLoop:
                     StarSplash(a) = New PointF(Self.X, Self.Y)
                     StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                 Next
-                StarTimer = CHARACTERCOUNT
+                StarTimer = 90
             End If
 
         ElseIf Dispmode = DispModes.Scroll Then
@@ -418,28 +418,28 @@ GameLoop:
             If SecTick = 1 Then
                 CusText(0) = "SFlag 1 of Oddolaxis Hills"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
-            ElseIf SecTick = LIGHTSIDERMAX Then
+            ElseIf SecTick = 50 Then
                 ' And on integers is bitwise here: flag 1 is bit value 1, flag 2 is 2, flag 3 is
                 ' 4, and so on up to 2048 for flag 12. A nonzero result counts as True.
                 If SFlagFlags And 1 Then
-                    Map(SCRTLWIDE, 31, 172) = "'"
+                    Map(40, 31, 172) = "'"
                     For a = 0 To 8
                         StarSplash(a) = New PointF(800, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 100 Then
                 CusText(0) = "SFlag 2 of Superdsburg Forest"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
             ElseIf SecTick = 150 Then
                 If SFlagFlags And 2 Then
-                    Map(SCRTLWIDE, 33, 172) = "'"
+                    Map(40, 33, 172) = "'"
                     For a = 0 To 8
                         StarSplash(a) = New PointF(800, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 200 Then
                 CusText(0) = "SFlag 3 of Superdsburg Arboretum"
@@ -451,9 +451,9 @@ GameLoop:
                         StarSplash(a) = New PointF(880, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
-            ElseIf SecTick = SHUTTERSPEED Then
+            ElseIf SecTick = 300 Then
                 CusText(0) = "SFlag 4 of Huya Stone Tower"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
             ElseIf SecTick = 350 Then
@@ -463,7 +463,7 @@ GameLoop:
                         StarSplash(a) = New PointF(880, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 400 Then
                 CusText(0) = "SFlag 5 of Surgerius Building"
@@ -475,7 +475,7 @@ GameLoop:
                         StarSplash(a) = New PointF(960, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 500 Then
                 CusText(0) = "SFlag 6 of Nuclavation Base"
@@ -487,7 +487,7 @@ GameLoop:
                         StarSplash(a) = New PointF(960, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 600 Then
                 CusText(0) = "SFlag 7 of Tesphoret Hall Courtyard"
@@ -499,19 +499,19 @@ GameLoop:
                         StarSplash(a) = New PointF(1020, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 700 Then
                 CusText(0) = "SFlag 8 of Highway Subhojech-Iceburg Junction"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
             ElseIf SecTick = 750 Then
-                If SFlagFlags And TOGGLEXYRATE Then
+                If SFlagFlags And 128 Then
                     Map(51, 33, 172) = "'"
                     For a = 0 To 8
                         StarSplash(a) = New PointF(1020, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 800 Then
                 CusText(0) = "SFlag 9 of Forzan City Cliff"
@@ -523,7 +523,7 @@ GameLoop:
                         StarSplash(a) = New PointF(1100, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 900 Then
                 CusText(0) = "SFlag 10 of Gi West Cavern Cliff's Edge"
@@ -535,7 +535,7 @@ GameLoop:
                         StarSplash(a) = New PointF(1100, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 1000 Then
                 CusText(0) = "SFlag 11 of Lochoftzk Fortress Central"
@@ -547,7 +547,7 @@ GameLoop:
                         StarSplash(a) = New PointF(1180, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 1100 Then
                 CusText(0) = "SFlag 12 of The Nuclavate Core"
@@ -559,7 +559,7 @@ GameLoop:
                         StarSplash(a) = New PointF(1180, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 1200 Then
                 ' The key is given only when SFlagFlags equals FULLSFLAGS exactly. Any missing bit
@@ -580,7 +580,7 @@ GameLoop:
                 For a = 0 To 8
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
-                    SAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                    SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     StarTimer -= 1
                 Next
             End If
@@ -594,26 +594,26 @@ GameLoop:
             If SecTick = 0 Then
                 CusText(0) = "Wintertime in Njabroq"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
-            ElseIf SecTick = LIGHTSIDERMAX Then
+            ElseIf SecTick = 50 Then
                 If Wintertime Then
-                    Map(95, SCRTLWIDE, 104) = "'"
+                    Map(95, 40, 104) = "'"
                     For a = 0 To 8
                         StarSplash(a) = New PointF(1900, 800)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 100 Then
                 CusText(0) = "Springtime in the swamp"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
             ElseIf SecTick = 150 Then
                 If Springtime Then
-                    Map(102, SCRTLWIDE, 104) = "'"
+                    Map(102, 40, 104) = "'"
                     For a = 0 To 8
                         StarSplash(a) = New PointF(2040, 800)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 200 Then
                 CusText(0) = "Summertime in Hiacojira"
@@ -625,9 +625,9 @@ GameLoop:
                         StarSplash(a) = New PointF(1900, 920)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
-            ElseIf SecTick = SHUTTERSPEED Then
+            ElseIf SecTick = 300 Then
                 CusText(0) = "Autumntime from the Island Towers"
                 CusLines = 1 : TextTimer = 100 : SetupFonts()
             ElseIf SecTick = 350 Then
@@ -637,7 +637,7 @@ GameLoop:
                         StarSplash(a) = New PointF(2040, 920)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
-                    StarTimer = CHARACTERCOUNT
+                    StarTimer = 90
                 End If
             ElseIf SecTick = 400 Then
                 If Wintertime And Springtime And Summertime And Autumntime Then
@@ -658,7 +658,7 @@ GameLoop:
                 For a = 0 To 8
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
-                    SAng(a) = LIGHTSIDERMAX * a + 0.25F * (Tick Mod 360)
+                    SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
                     StarTimer -= 1
                 Next
             End If

@@ -15,7 +15,7 @@ Partial Public Class Form1
         If Dispmode = DispModes.MainMenu Then
             ' The cursor stops at 0 and 2 without wrapping: 0 is new game, 1 is continue, 2 is
             ' controls.
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 Cursorloc += 1
                 If Cursorloc >= 3 Then
                     Cursorloc = 2
@@ -25,7 +25,7 @@ Partial Public Class Form1
                 If Cursorloc < 0 Then
                     Cursorloc = 0
                 End If
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 If Cursorloc = 0 Then
                     'New Game
                     Call MapApplyProperties()
@@ -45,7 +45,7 @@ Partial Public Class Form1
 
             End If
         ElseIf Dispmode = DispModes.ContinueScreen Then
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 ControlCursorloc += 1
                 If ControlCursorloc >= 5 Then
                     ControlCursorloc = 4
@@ -55,7 +55,7 @@ Partial Public Class Form1
                 If ControlCursorloc < 0 Then
                     ControlCursorloc = 0
                 End If
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 ' Rows 0 to 3 are the save files S1.qls to S4.qls (row 2 gives "S3.qls"). Row 4
                 ' goes back.
                 If ControlCursorloc = 4 Then
@@ -108,7 +108,7 @@ Partial Public Class Form1
                 End Select
                 ModifyKey = False
             Else
-                If e.KeyCode = SCRTLWIDE Then
+                If e.KeyCode = Keys.Down Then
                     ControlCursorloc += 1
                     If ControlCursorloc >= 13 Then
                         ControlCursorloc = 12
@@ -133,8 +133,8 @@ Partial Public Class Form1
                             If UpKey = Keys.W Then
                                 UpKey = Keys.Up
                                 LeftKey = Keys.Left
-                                RightKey = SCRTLWIDEEX
-                                DownKey = SCRTLWIDE
+                                RightKey = Keys.Right
+                                DownKey = Keys.Down
                             Else
                                 UpKey = Keys.W
                                 LeftKey = Keys.A
@@ -186,7 +186,7 @@ Partial Public Class Form1
                 End If
             End If
         ElseIf Dispmode = DispModes.MenuTime Then
-            If e.KeyCode = SCRTLWIDE Then
+            If e.KeyCode = Keys.Down Then
                 Cursorloc += 1
                 ' Choices run from 0 to CusLines - 3. With CusLines = 5 the cursor stops at 2.
                 If Cursorloc >= CusLines - 2 Then
@@ -197,7 +197,7 @@ Partial Public Class Form1
                 If Cursorloc < 0 Then
                     Cursorloc = 0
                 End If
-            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = SCRTLWIDEEX Then
+            ElseIf e.KeyCode = Keys.Enter OrElse e.KeyCode = Keys.Right Then
                 GoLeft = False
                 GoUp = False
                 GoRight = False
@@ -536,9 +536,9 @@ Partial Public Class Form1
                 CusText(2) = "Blue Keys: " + BlueKeys.ToString + "  Passes: " + Passes.ToString + "  Bombs: " + Bombs.ToString
                 CusText(3) = "Time: " + Tick.ToString
                 Dim sfl As String = ""
-                ' Bit i of SFlagFlags is listed as flag i+1, for bits 0 to GY. SFlagFlags = 5
+                ' Bit i of SFlagFlags is listed as flag i+1, for bits 0 to 11. SFlagFlags = 5
                 ' gives "1 3 ".
-                For i As Integer = 0 To GY
+                For i As Integer = 0 To 11
                     If (SFlagFlags And (1 << i)) <> 0 Then
                         sfl += (i + 1).ToString + " "
                     End If
@@ -609,9 +609,9 @@ Partial Public Class Form1
                 End If
                 CusText(8) = ""
                 CusText(9) = ""
-                CusText(CARSPEED) = ""
-                CusText(GY) = ""
-                For i As Integer = 0 To GY
+                CusText(10) = ""
+                CusText(11) = ""
+                For i As Integer = 0 To 11
                     If (SFlagFlags And (1 << i)) <> 0 Then
                         sfl += (i + 1).ToString + " "
                         CusText(8 + i \ 3) += "SF " + (i + 1).ToString + ": " + ((TimeSplits(i) \ 216000) Mod 60).ToString("00") + ":" + ((TimeSplits(i) \ 3600) Mod 60).ToString("00") + ":" + ((TimeSplits(i) \ 60) Mod 60).ToString("00") + " "

@@ -36,7 +36,7 @@ Partial Public Class Form1
                     ' are 0 left, 1 up, 2 right and 3 down, the same as for bullets.
                     If Lightsiders(I).GeniusLevel = 0 Then
                         If Lightsiders(I).Bonus <= 0 Then
-                            Lightsiders(I).Bonus = RNG.Next(CARSPEED, 2000)
+                            Lightsiders(I).Bonus = RNG.Next(10, 2000)
                             Lightsiders(I).Drxn = RNG.Next(4)
                         ElseIf Lightsiders(I).Bonus <= 5 Then
                             Select Case Lightsiders(I).Drxn
@@ -201,8 +201,8 @@ Partial Public Class Form1
                     ElseIf Antipersonnels(I).AP = APType.Blue_Sentry Then
                         ' Sentries act on odd ticks only. Bonus is both the fire cooldown and the
                         ' patrol direction, held in its lowest bit: odd moves down, even moves up.
-                        ' The -2 steps and the +CARSPEED reload keep that bit, so firing never
-                        ' flips direction while CARSPEED stays even. For example, Bonus 1 fires
+                        ' The -2 steps and the +10 reload keep that bit, so firing never
+                        ' flips direction. For example, Bonus 1 fires
                         ' and becomes 11, then counts 9, 7, 5, 3, 1 over the next five odd ticks
                         ' and fires on the sixth, at most once every 12 ticks.
                         If Tick Mod 2 = 1 Then
@@ -222,7 +222,7 @@ Partial Public Class Form1
                                     Q = RNG.NextDouble * 3.14
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(5 * Math.Sin(Q)), CSng(5 * Math.Cos(Q)))
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(-5 * Math.Sin(Q)), CSng(-5 * Math.Cos(Q)))
-                                    Antipersonnels(I).Bonus += CARSPEED
+                                    Antipersonnels(I).Bonus += 10
                                 End If
                             End If
                             ' Bonus And 1 is an Integer, and a nonzero value converts to True. A
@@ -259,7 +259,7 @@ Partial Public Class Form1
                                     Q = RNG.NextDouble * 3.14
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(5 * Math.Sin(Q)), CSng(5 * Math.Cos(Q)))
                                     CreateSpark(Antipersonnels(I).X + 0, Antipersonnels(I).Y + 0, CSng(-5 * Math.Sin(Q)), CSng(-5 * Math.Cos(Q)))
-                                    Antipersonnels(I).Bonus += CARSPEED
+                                    Antipersonnels(I).Bonus += 10
                                 End If
                             End If
                             If Antipersonnels(I).Bonus And 1 Then
@@ -283,12 +283,12 @@ Partial Public Class Form1
                         Select Case Antipersonnels(I).Bonus
                             Case 0
                                 Antipersonnels(I).Y -= 5
-                                ' Y \ CARSPEED puts Y into 10 px bands, so Y=125 and Self.Y=129
+                                ' Y \ 10 puts Y into 10 px bands, so Y=125 and Self.Y=129
                                 ' both give 12. At 5 px per tick the jet can spend two ticks in
                                 ' one band, but the leg change after firing allows only one volley
                                 ' per pass. The middle shot starts one cell further along the
                                 ' firing direction than the two flanking ones.
-                                If Antipersonnels(I).Y \ CARSPEED = Self.Y \ CARSPEED Then
+                                If Antipersonnels(I).Y \ 10 = Self.Y \ 10 Then
                                     Bbx.PlayWave(4, True)
                                     ShootMachineBullet(Antipersonnels(I).X / 20 + 1, Antipersonnels(I).Y / 20 - 1, 0, BulletElement.Napalm)
                                     ShootMachineBullet(Antipersonnels(I).X / 20 - 1, Antipersonnels(I).Y / 20, 0, BulletElement.Napalm)
@@ -316,7 +316,7 @@ Partial Public Class Form1
                                 End If
                             Case 2
                                 Antipersonnels(I).Y += 5
-                                If Antipersonnels(I).Y \ CARSPEED = Self.Y \ CARSPEED Then
+                                If Antipersonnels(I).Y \ 10 = Self.Y \ 10 Then
                                     Bbx.PlayWave(4, True)
                                     ShootMachineBullet(Antipersonnels(I).X / 20 - 1, Antipersonnels(I).Y / 20 - 1, 2, BulletElement.Napalm)
                                     ShootMachineBullet(Antipersonnels(I).X / 20 + 1, Antipersonnels(I).Y / 20, 2, BulletElement.Napalm)

@@ -42,9 +42,9 @@ Partial Public Class Form1
         Data(5) = Data(1)
         verts = 6
 
-        ' An empty line gives Math.Min(MY, -1) = -1, so the loop body never runs. Longer lines are
+        ' An empty line gives Math.Min(CHARACTERCOUNT - 1, -1) = -1, so the loop body never runs. Longer lines are
         ' cut at 90 characters.
-        For i As Integer = 0 To Math.Min(MY, CusText(0).Length - 1) Step 1
+        For i As Integer = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(0).Length - 1) Step 1
             textchar = Convert.ToInt32(CusText(0)(i))
             ' The character code picks a cell of the 16x16 sheet: row = code \ 16, column = code
             ' Mod 16. For "A" (65) that is row 4, column 1, so u = 0.0625 and v = 0.25. Codes 128
@@ -62,7 +62,7 @@ Partial Public Class Form1
             verts += 6
         Next i
 
-        For i As Integer = 0 To Math.Min(MY, CusText(1).Length - 1) Step 1
+        For i As Integer = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(1).Length - 1) Step 1
             textchar = Convert.ToInt32(CusText(1)(i))
             depth = textchar \ 16
             breadth = textchar Mod 16
@@ -76,7 +76,7 @@ Partial Public Class Form1
         Next i
 
         For textline = 3 To CusLines Step 1
-            For i As Integer = 0 To Math.Min(MY, CusText(textline).Length - 1) Step 1
+            For i As Integer = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(textline).Length - 1) Step 1
                 textchar = Convert.ToInt32(CusText(textline)(i))
                 depth = textchar \ 16
                 breadth = textchar Mod 16
@@ -143,7 +143,7 @@ Partial Public Class Form1
         Data(5) = Data(1)
         TextVertices = 6
 
-        For textline = 0 To Math.Min(MY, DialogueText.Length - 1) Step 1
+        For textline = 0 To Math.Min(CHARACTERCOUNT - 1, DialogueText.Length - 1) Step 1
             textchar = Convert.ToInt32(DialogueText(textline))
             depth = textchar \ 16
             breadth = textchar Mod 16
@@ -178,7 +178,7 @@ Partial Public Class Form1
         Dim Data() As CustomVertex.TransformedColoredTextured = pData
 
         For textline = 0 To CusLines - 1 Step 1
-            For i As Integer = 0 To Math.Min(MY, CusText(textline).Length - 1) Step 1
+            For i As Integer = 0 To Math.Min(CHARACTERCOUNT - 1, CusText(textline).Length - 1) Step 1
                 textchar = Convert.ToInt32(CusText(textline)(i))
                 depth = textchar \ (16)
                 breadth = textchar Mod 16

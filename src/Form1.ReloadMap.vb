@@ -74,9 +74,8 @@ Partial Public Class Form1
                     If SearchOverRide = False Then
                         If Char_Array = "0"c Then 'is it a 0?
                             ' Next(24) gives 0 to 23. A 0 gives walker "6" and a 1 gives walker
-                            ' "7" (1/24 each). 2 up to CARSPEED gives a car (9/24 at 10), up to 17
-                            ' a cabbage (7/24 at 10), and 18 to 23 stay "0" (6/24). A CARSPEED
-                            ' above 17 leaves no cabbages.
+                            ' "7" (1/24 each). 2 up to 10 gives a car (9/24), up to 17
+                            ' a cabbage (7/24), and 18 to 23 stay "0" (6/24).
                             count = RNG.Next(24) '24, so that each walker has a 1/24 chance.
                             If count = 0 Then
                                 Map(Y, xsy, MI) = "6"
@@ -84,7 +83,7 @@ Partial Public Class Form1
                             ElseIf count = 1 Then
                                 Map(Y, xsy, MI) = "7"
                                 Char_Array = "7"c
-                            ElseIf count <= CARSPEED Then
+                            ElseIf count <= 10 Then
                                 Map(Y, xsy, MI) = "2"
                                 Char_Array = "2"c
                             ElseIf count <= 17 Then

@@ -47,9 +47,9 @@ Partial Public Class Form1
             ' 12, row 4. All 20 are emitted with no activation check.
             If X < 15 Then
                 Dim SheetX As Single
-                ' This is a two-frame walk: in each SCRTLWIDE-tick cycle, ticks past 20 show
+                ' This is a two-frame walk: in each 40-tick cycle, ticks past 20 show
                 ' column 13 and the rest column 12.
-                If Tick Mod SCRTLWIDE > 20 Then
+                If Tick Mod 40 > 20 Then
                     SheetX = 13
                 Else
                     SheetX = 12
@@ -285,9 +285,9 @@ Partial Public Class Form1
                 LightsideRange += 1
             End While
         End If
-        ' This is the antipersonnel flicker: in each 100-tick cycle, ticks past LIGHTSIDERMAX use
+        ' This is the antipersonnel flicker: in each 100-tick cycle, ticks past 50 use
         ' row 6 and the rest row 5.
-        If Tick Mod 100 > LIGHTSIDERMAX Then
+        If Tick Mod 100 > 50 Then
             FlameOffset = &H6
         Else
             FlameOffset = 5
@@ -373,30 +373,30 @@ Partial Public Class Form1
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
                 End If
-                ' The second piece is offset by CARSPEED across and 20 down.
+                ' The second piece is offset by 10 across and 20 down.
                 If ExplosionFrame(X) < 28 AndAlso ExplosionFrame(X) > 4 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + CARSPEED - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + CARSPEED + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + CARSPEED - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + CARSPEED + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
                 End If
-                ' The third piece is offset by CARSPEED down and has no upper frame bound here.
+                ' The third piece is offset by 10 down and has no upper frame bound here.
                 If ExplosionFrame(X) > 8 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + CARSPEED - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + CARSPEED - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + CARSPEED + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + CARSPEED + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6

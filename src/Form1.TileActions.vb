@@ -159,8 +159,8 @@ Partial Public Class Form1
     Private Sub WarpStone()
         'On certain maps, setting the Self record to a certain value accomplishes a fast travel
         Select Case MapID 'always relative to SGV record
-            ' On map 1, east of x=1600 the horizontal step is GY rather than a fixed number.
-            Case 1 : If Self.X >= 1600 Then SGV.Offset(GY, 2) Else SGV.Offset(0, 1)
+            ' On map 1, east of x=1600 the warp moves by (11, 2) rather than (0, 1).
+            Case 1 : If Self.X >= 1600 Then SGV.Offset(11, 2) Else SGV.Offset(0, 1)
             Case 2 : SGV.Offset(0, -1)
             Case 28 : SGV.Offset(1, -3)
             Case 64 : SGV.Offset(-5, -8)
@@ -174,8 +174,8 @@ Partial Public Class Form1
             Case 161 : If (SFlagFlags And 2048) <> 0 Then SGV.Offset(-2, 0) Else SGV.Offset(-1, -2)
             Case 175 : SGV.Offset(-3, 4)
             Case 189 : SGV.Offset(-7, 6)
-            Case MM : SGV.Offset(7, -6)
-            Case MX : SGV.Offset(-4, 2)
+            Case 194 : SGV.Offset(7, -6)
+            Case 119 : SGV.Offset(-4, 2)
             ' On map 104, east of 1500 opens the season roll and 800..1500 opens the flag roll.
             ' Neither moves SGV.
             Case 104 : If Self.X > 1500 Then
@@ -250,8 +250,8 @@ Partial Public Class Form1
         Dim X As Integer
         ' -400 marks all four wind slots unused before the '&' scan refills up to three of them.
         For X = 0 To 3 : WindLeft(X) = -400 : Next
-        ' Beasts from CARSPEED up to 19 are parked far off the map at (-3200,-3200).
-        For X = CARSPEED To 19 : Beasts(X).X = -3200 : Beasts(X).Y = -3200 : Next
+        ' Beasts from 10 up to 19 are parked far off the map at (-3200,-3200).
+        For X = 10 To 19 : Beasts(X).X = -3200 : Beasts(X).Y = -3200 : Next
         HasDepth = False
         WindsEnabled = False
         ' These resets are requests for later processing; nothing here rebuilds cars or movers.
@@ -333,7 +333,7 @@ Partial Public Class Form1
                     ' The oxygen timer starts only when idle, so moving between underwater maps
                     ' keeps the running count instead of refilling it. Without the oxygen pack,
                     ' entering these maps is fatal.
-                    If Hourglass = 0 Then Hourglass = 2000 : AuxNum = MY 'Hourglass and AuxNum used for restoring position.
+                    If Hourglass = 0 Then Hourglass = 2000 : AuxNum = 89 'Hourglass and AuxNum used for restoring position.
                 Else
                     Dispmode = DispModes.Death : SecTick = 0
                 End If
@@ -350,7 +350,7 @@ Partial Public Class Form1
                 Ts = 4
                 If Bbx.Mfn <> Application.StartupPath & "\waterfactory.mid" Then Bbx.PlayMusic(Application.StartupPath & "\waterfactory.mid")
                 If HasOxygenPack = True Then
-                    If Hourglass = 0 Then Hourglass = 2000 : AuxNum = MY 'Hourglass and AuxNum used for restoring position.
+                    If Hourglass = 0 Then Hourglass = 2000 : AuxNum = 89 'Hourglass and AuxNum used for restoring position.
                 Else
                     Dispmode = DispModes.Death : SecTick = 0
                 End If
@@ -368,7 +368,7 @@ Partial Public Class Form1
                 AreaName = "Mysterious Tower to Sky Island"
                 Ts = 0
                 If Bbx.Mfn <> Application.StartupPath & "\vtemple.mid" Then Bbx.PlayMusic(Application.StartupPath & "\vtemple.mid")
-                If MapID = 118 Then HasDepth = True : DepthMark = 117 Else If MapID = MX Then HasDepth = True : DepthMark = 118
+                If MapID = 118 Then HasDepth = True : DepthMark = 117 Else If MapID = 119 Then HasDepth = True : DepthMark = 118
             Case 120, 121, 122, 123, 124, 125, 126, 127
                 AreaName = "Fort Twellev"
                 Ts = 5
@@ -443,11 +443,11 @@ Partial Public Class Form1
                 HasDepth = True : DepthMark = -1
         End Select
 
-        ' Pads the name with (LIGHTSIDERMAX - length) \ 2 dashes on each side. A value of 40 and a
-        ' 10-character name give 15 + 10 + 15. Integer division drops a dash when the difference
-        ' is odd. A name longer than LIGHTSIDERMAX makes the count negative, which New String
+        ' Pads the name with (50 - length) \ 2 dashes on each side. A 10-character name gives
+        ' 20 + 10 + 20. Integer division drops a dash when the difference
+        ' is odd. A name longer than 50 makes the count negative, which New String
         ' rejects with an exception.
-        CusText(0) = New String("-"c, (LIGHTSIDERMAX - AreaName.Length) \ 2) & AreaName & New String("-"c, (LIGHTSIDERMAX - AreaName.Length) \ 2)
+        CusText(0) = New String("-"c, (50 - AreaName.Length) \ 2) & AreaName & New String("-"c, (50 - AreaName.Length) \ 2)
         CusLines = 1
         TextTimer = SHUTTERSPEED
         SetupFonts()

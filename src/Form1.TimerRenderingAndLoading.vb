@@ -64,17 +64,17 @@ Partial Public Class Form1
         If HasFlameBoots = True Then
             VBArray(VBPnt) = New CustomVertex.TransformedColoredTextured(1240, 12 * 4, 0, 1, -32768, 6 / 16, 4 / 16)
             VBArray(VBPnt + 1) = New CustomVertex.TransformedColoredTextured(1256, 12 * 4, 0, 1, -36864, 7 / 16, 4 / 16)
-            VBArray(VBPnt + 2) = New CustomVertex.TransformedColoredTextured(1240, HEIGHTCLIPPER, 0, 1, -36864, 6 / 16, 5 / 16)
-            VBArray(VBPnt + 3) = New CustomVertex.TransformedColoredTextured(1256, HEIGHTCLIPPER, 0, 1, -40960, 7 / 16, 5 / 16)
+            VBArray(VBPnt + 2) = New CustomVertex.TransformedColoredTextured(1240, 16 * 4, 0, 1, -36864, 6 / 16, 5 / 16)
+            VBArray(VBPnt + 3) = New CustomVertex.TransformedColoredTextured(1256, 16 * 4, 0, 1, -40960, 7 / 16, 5 / 16)
             VBArray(VBPnt + 4) = VBArray(VBPnt + 2)
             VBArray(VBPnt + 5) = VBArray(VBPnt + 1)
             VBPnt += 6
         End If
         If HasIceBoots = True Then
-            VBArray(VBPnt) = New CustomVertex.TransformedColoredTextured(1240, HEIGHTCLIPPER, 0, 1, -16744193, 9 / 16, 4 / 16)
-            VBArray(VBPnt + 1) = New CustomVertex.TransformedColoredTextured(1256, HEIGHTCLIPPER, 0, 1, -16748289, 10 / 16, 4 / 16)
-            VBArray(VBPnt + 2) = New CustomVertex.TransformedColoredTextured(1240, 5 * HEIGHTCLIPPER / 4, 0, 1, -16748289, 9 / 16, 5 / 16)
-            VBArray(VBPnt + 3) = New CustomVertex.TransformedColoredTextured(1256, 5 * HEIGHTCLIPPER / 4, 0, 1, -16752385, 10 / 16, 5 / 16)
+            VBArray(VBPnt) = New CustomVertex.TransformedColoredTextured(1240, 16 * 4, 0, 1, -16744193, 9 / 16, 4 / 16)
+            VBArray(VBPnt + 1) = New CustomVertex.TransformedColoredTextured(1256, 16 * 4, 0, 1, -16748289, 10 / 16, 4 / 16)
+            VBArray(VBPnt + 2) = New CustomVertex.TransformedColoredTextured(1240, 20 * 4, 0, 1, -16748289, 9 / 16, 5 / 16)
+            VBArray(VBPnt + 3) = New CustomVertex.TransformedColoredTextured(1256, 20 * 4, 0, 1, -16752385, 10 / 16, 5 / 16)
             VBArray(VBPnt + 4) = VBArray(VBPnt + 2)
             VBArray(VBPnt + 5) = VBArray(VBPnt + 1)
             VBPnt += 6
@@ -324,7 +324,7 @@ Partial Public Class Form1
                         ElseIf char2 = 1 Then
                             Map(XT, YT, MI) = "7"
                             char1 = "7"c
-                        ElseIf char2 <= CARSPEED Then
+                        ElseIf char2 <= 10 Then
                             Map(XT, YT, MI) = "2"
                             char1 = "2"c
                         ElseIf char2 <= 17 Then
