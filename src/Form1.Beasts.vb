@@ -557,7 +557,7 @@ Partial Public Class Form1
         ' Tests each 20 by 20 beast against the 16 by 16 player at Self, with strict inequalities.
         ' A beast at X 100 overlaps player X values 85 to 119. All 20 slots are tested, so movers
         ' and cars kill too.
-        For a As Byte = 0 To 19
+        For a As Byte = 0 To BEASTSMAX
             If Beasts(a).X + 20 > Self.X Then
                 If Self.X + 16 > Beasts(a).X Then
                     ' GoBeast starts on horizontal overlap alone, before the vertical test.

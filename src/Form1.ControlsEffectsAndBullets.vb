@@ -317,7 +317,7 @@ Partial Public Class Form1
         Dim StarIndex As Integer
         ' There are twenty bullet slots, 0 to 19, and slot 0 is the only one that can hook the
         ' player.
-        For I = 0 To 19
+        For I = 0 To BULLETSMAX
             If Bullets(I).Activated Then
                 Bullets(I).Move()
                 ' Detect collisions with tiles
@@ -764,7 +764,7 @@ Partial Public Class Form1
                                                 ' kill, so a later kill restarts the burst. Their unit
                                                 ' velocities point at angles of Tick + StarIndex
                                                 ' radians.
-                                                For StarIndex = 0 To 8
+                                                For StarIndex = 0 To STARSMAX
                                                     ' Bullet has smashed the Darksider gang up, unleash particles
                                                     StarSplash(StarIndex) = New PointF(Darksiders(J).X, Darksiders(J).Y)
                                                     StarVelocity(StarIndex) = New PointF(Math.Cos(Tick + StarIndex), Math.Sin(Tick + StarIndex))

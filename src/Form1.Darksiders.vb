@@ -579,8 +579,8 @@ Partial Public Class Form1
         Dim Idx1 As Integer
         Dim R As Single
         Idx1 = 3
-        While Idx1 <= 19 AndAlso Bullets(Idx1).Activated : Idx1 += 1 : End While
-        If Idx1 <= 19 Then
+        While Idx1 <= BULLETSMAX AndAlso Bullets(Idx1).Activated : Idx1 += 1 : End While
+        If Idx1 <= BULLETSMAX Then
             Bullets(Idx1) = New Bullet(Darksiders(Idx).X + 0, Darksiders(Idx).Y + 0, BULLETFLIGHTTIME, Darksiders(Idx).Drxn, Darksiders(Idx).Element, False)
             Bbx.PlayWave(16, True)
             ' R lies in [0, 3.14), and the two sparks get opposite velocities of length 5, since

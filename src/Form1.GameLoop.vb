@@ -179,7 +179,7 @@ GameLoop:
             ' frames. Each star moves 8 times its unit velocity, about 8 pixels a frame. The spin
             ' term 0.25 * (Tick Mod 360) runs from 0 to 89.75 and repeats every 360 ticks.
             If StarTimer > 0 Then
-                For a = 0 To 8
+                For a = 0 To STARSMAX
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
                     SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
@@ -190,7 +190,7 @@ GameLoop:
             ' A nonzero timer marks a live slot. A slot started at 1 moves on 15 frames (timer 2
             ' to 16) and is freed once the timer passes 16. Dust and spark slots below follow the
             ' same rule with 8 slots each.
-            For a = 0 To 15
+            For a = 0 To CLOUDSMAX
                 If CloudTimer(a) > 0 Then
                     CloudTimer(a) += 1
                     If CloudTimer(a) > 16 Then
@@ -204,7 +204,7 @@ GameLoop:
                 End If
             Next
 
-            For a = 0 To 7
+            For a = 0 To DUSTSMAX
                 If DustTimer(a) > 0 Then
                     DustTimer(a) += 1
                     If DustTimer(a) > 16 Then
@@ -217,7 +217,7 @@ GameLoop:
 
                 End If
             Next
-            For a = 0 To 7
+            For a = 0 To SPARKSMAX
                 If SparkTimer(a) > 0 Then
                     SparkTimer(a) += 1
                     If SparkTimer(a) > 16 Then
@@ -233,7 +233,7 @@ GameLoop:
 
             ' Explosion slots 0 to 16 advance one frame per tick while nonzero and are freed on
             ' reaching 32.
-            For a = 0 To 16
+            For a = 0 To EXPLOSIONSMAX
                 If ExplosionFrame(a) > 0 Then
                     ExplosionFrame(a) += 1
                     If ExplosionFrame(a) >= 32 Then ExplosionFrame(a) = 0
@@ -313,7 +313,7 @@ GameLoop:
             RenderMenu(FXN)
         ElseIf Dispmode = DispModes.Death Then
             If StarTimer > 0 Then
-                For a = 0 To 8
+                For a = 0 To STARSMAX
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
                     SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
@@ -345,7 +345,7 @@ GameLoop:
                 Self = SavePointSelf : SGV = SavePointSGV
                 MapApplyProperties()
             ElseIf SecTick = 1 Then
-                For a = 0 To 8
+                For a = 0 To STARSMAX
                     StarSplash(a) = New PointF(Self.X, Self.Y)
                     StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                 Next
@@ -423,7 +423,7 @@ GameLoop:
                 ' 4, and so on up to 2048 for flag 12. A nonzero result counts as True.
                 If SFlagFlags And 1 Then
                     Map(40, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(800, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -435,7 +435,7 @@ GameLoop:
             ElseIf SecTick = 150 Then
                 If SFlagFlags And 2 Then
                     Map(40, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(800, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -447,7 +447,7 @@ GameLoop:
             ElseIf SecTick = 250 Then
                 If SFlagFlags And 4 Then
                     Map(44, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(880, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -459,7 +459,7 @@ GameLoop:
             ElseIf SecTick = 350 Then
                 If SFlagFlags And 8 Then
                     Map(44, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(880, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -471,7 +471,7 @@ GameLoop:
             ElseIf SecTick = 450 Then
                 If SFlagFlags And 16 Then
                     Map(48, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(960, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -483,7 +483,7 @@ GameLoop:
             ElseIf SecTick = 550 Then
                 If SFlagFlags And 32 Then
                     Map(48, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(960, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -495,7 +495,7 @@ GameLoop:
             ElseIf SecTick = 650 Then
                 If SFlagFlags And 64 Then
                     Map(51, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1020, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -507,7 +507,7 @@ GameLoop:
             ElseIf SecTick = 750 Then
                 If SFlagFlags And 128 Then
                     Map(51, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1020, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -519,7 +519,7 @@ GameLoop:
             ElseIf SecTick = 850 Then
                 If SFlagFlags And 256 Then
                     Map(55, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1100, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -531,7 +531,7 @@ GameLoop:
             ElseIf SecTick = 950 Then
                 If SFlagFlags And 512 Then
                     Map(55, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1100, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -543,7 +543,7 @@ GameLoop:
             ElseIf SecTick = 1050 Then
                 If SFlagFlags And 1024 Then
                     Map(59, 31, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1180, 620)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -555,7 +555,7 @@ GameLoop:
             ElseIf SecTick = 1150 Then
                 If SFlagFlags And 2048 Then
                     Map(59, 33, 172) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1180, 660)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -577,7 +577,7 @@ GameLoop:
             End If
 
             If StarTimer > 0 Then
-                For a = 0 To 8
+                For a = 0 To STARSMAX
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
                     SAng(a) = 50 * a + 0.25F * (Tick Mod 360)
@@ -597,7 +597,7 @@ GameLoop:
             ElseIf SecTick = 50 Then
                 If Wintertime Then
                     Map(95, 40, 104) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1900, 800)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -609,7 +609,7 @@ GameLoop:
             ElseIf SecTick = 150 Then
                 If Springtime Then
                     Map(102, 40, 104) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(2040, 800)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -621,7 +621,7 @@ GameLoop:
             ElseIf SecTick = 250 Then
                 If Summertime Then
                     Map(95, 46, 104) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(1900, 920)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -633,7 +633,7 @@ GameLoop:
             ElseIf SecTick = 350 Then
                 If Autumntime Then
                     Map(102, 46, 104) = "'"
-                    For a = 0 To 8
+                    For a = 0 To STARSMAX
                         StarSplash(a) = New PointF(2040, 920)
                         StarVelocity(a) = New PointF(Cos(Tick + a), Sin(Tick + a))
                     Next
@@ -655,7 +655,7 @@ GameLoop:
             End If
 
             If StarTimer > 0 Then
-                For a = 0 To 8
+                For a = 0 To STARSMAX
                     StarSplash(a).X += 8 * StarVelocity(a).X
                     StarSplash(a).Y += 8 * StarVelocity(a).Y
                     SAng(a) = 50 * a + 0.25F * (Tick Mod 360)

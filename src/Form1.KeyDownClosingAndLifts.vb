@@ -23,7 +23,7 @@ Partial Public Class Form1
     Private Function SelfColWithLift() As Integer
         Dim li As Integer
         SelfColWithLift = 255
-        For li = 0 To 8
+        For li = 0 To LIFTSMAX
             ' Exits on the pass after a hit, so the lowest matching index wins when lifts overlap.
             ' A hit on index 8 ends with the loop itself.
             If SelfColWithLift <> 255 Then Exit Function
@@ -57,7 +57,7 @@ Partial Public Class Form1
         Dim li As Byte
         ' Parks every lift far off the map, so slots the current map does not assign cannot be
         ' stood on and no positions carry over from another map.
-        For li = 0 To 8
+        For li = 0 To LIFTSMAX
             Skilift(li).X = -3200
             Skilift(li).Y = -3200
             SkiHigh(li) = 0

@@ -12,10 +12,10 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub ShootMachineBullet(ByVal X As Integer, ByVal Y As Integer, ByVal Drxn As Integer, ByVal E As BulletElement)
         Dim I As Integer = 3
-        Do Until I > 19 OrElse Not Bullets(I).Activated
+        Do Until I > BULLETSMAX OrElse Not Bullets(I).Activated
             I += 1
         Loop
-        If I <= 19 Then
+        If I <= BULLETSMAX Then
             Bullets(I) = New Bullet(20 * X + 0, 20 * Y + 0, BULLETFLIGHTTIME, Drxn, E, False)
         End If
     End Sub

@@ -102,7 +102,7 @@ Partial Public Class Form1
 		t = 0
 		' Skilift must have at least 20 entries, because the next loop reads indices 0 to 19.
 		' These quads use texture row 0.375 to 0.5 and column SDir, so they turn with the player.
-		For i = 0 To 8																								' BULLET SWAMP
+		For i = 0 To LIFTSMAX																								' BULLET SWAMP
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
 				((Skilift(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.375)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
@@ -134,7 +134,7 @@ Partial Public Class Form1
 
 		' Bullets must have at least 20 entries. Inactive ones add no vertices, so t only counts
 		' what is drawn. Bullet and player quads are 16 units square, against 20 for the others.
-		For i = 0 To 19																								' BULLETS
+		For i = 0 To BULLETSMAX																								' BULLETS
 			If Bullets(i).Activated Then
 				' Element selects the column, in sixteenths, on the bottom texture row, 0.875 to
 				' 1.
@@ -218,7 +218,7 @@ Partial Public Class Form1
 		' StarSplash and SAng need at least 9 entries. Stars are drawn only while StarTimer is
 		' positive.
 		If StarTimer > 0 Then
-			For i = 0 To 8																										' STAR SPLASH Flash Sprite
+			For i = 0 To STARSMAX																										' STAR SPLASH Flash Sprite
 				' The four corners lie 90 degrees apart on a circle of radius 14 around (X + 14, Y
 				' + 14), so the quad spins as SAng, in radians, changes. At SAng 0 the corners sit
 				' at (14, 0), (0, 14), (0, -14) and (-14, 0) from the centre.

@@ -21,7 +21,7 @@ Partial Public Class Form1
         Dim OffsetTile As Integer
         Dim FlameOffset As Integer
         'update Skilifts
-        For X = 0 To 8
+        For X = 0 To LIFTSMAX
             ' Every quad uses the same world-to-screen mapping. World units are 20 per tile, Ito
             ' is the camera origin in world units, and Pyramid shifts by whole tiles. With
             ' TileStrideX 32, Ito.X 100, Pyramid.X 0.5 and X 140: (140-100)*32/20 - 0.5*32 = 64 -
@@ -42,7 +42,7 @@ Partial Public Class Form1
             V += 6
         Next
         'update Beasts
-        For X = 0 To 19
+        For X = 0 To BEASTSMAX
             ' Beasts 0-14 animate in the BeastSet row. Beasts 15-19 always use the cell at column
             ' 12, row 4. All 20 are emitted with no activation check.
             If X < 15 Then
@@ -80,7 +80,7 @@ Partial Public Class Form1
             End If
         Next
         'update Bullets
-        For X = 0 To 19
+        For X = 0 To BULLETSMAX
             ' Bullets are 16 units square rather than 20, drawn from column Element, row 7.
             ' Inactive bullets add no vertices.
             If Bullets(X).Activated Then
@@ -101,7 +101,7 @@ Partial Public Class Form1
         ' centre 32 units right of and below CloudSplash. Each corner sits 32 units from that
         ' centre and 90 degrees from the next, with vertices 0 and 3 opposite. At angle 0 the
         ' corners lie on the axes, giving a diamond about 45 units on a side.
-        For X = 0 To 15
+        For X = 0 To CLOUDSMAX
             If CloudTimer(X) > 0 Then
                 Dim FrameX As Single
 
@@ -144,7 +144,7 @@ Partial Public Class Form1
         Next
         ' Dust uses the same rotated scheme with radius 14 about a centre 14 units in, from sheet
         ' column 10.
-        For X = 0 To 7
+        For X = 0 To DUSTSMAX
             If DustTimer(X) > 0 Then
                 Dim FrameX As Single
 
@@ -172,7 +172,7 @@ Partial Public Class Form1
         Next
         ' Sparks use the rotated scheme with radius 14, from column 9, tinted by the bomb
         ' countdown.
-        For X = 0 To 7
+        For X = 0 To SPARKSMAX
             If SparkTimer(X) > 0 Then
                 Dim FrameX As Single
 
@@ -340,7 +340,7 @@ Partial Public Class Form1
         ' All nine stars are emitted together while StarTimer > 0, with no per-star timer. They
         ' are radius-14 rotated quads from column 1, row 4.
         If StarTimer > 0 Then
-            For X = 0 To 8
+            For X = 0 To STARSMAX
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
                 CSng((StarSplash(X).X + 14 + 14 * Math.Cos(SAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((StarSplash(X).Y + 14 - 14 * Math.Sin(SAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(1 / 16), CSng(1 / 2))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
@@ -358,7 +358,7 @@ Partial Public Class Form1
         ' 1-23, the second for 5-27, the third from 9 on. Each piece steps one sheet row per 4
         ' frames, and later pieces start 1 and 2 rows lower. At frame 10 the pieces show rows 2, 3
         ' and 4, all in column 4.
-        For X = 0 To 16
+        For X = 0 To EXPLOSIONSMAX
             If ExplosionFrame(X) > 0 Then
                 If ExplosionFrame(X) < 24 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _

@@ -23,7 +23,7 @@ Partial Public Class Form1
         If Unbombable.IndexOf(Map(X + 1, Y, MapID)(0)) < 0 Then Map(X + 1, Y, MapID) = "ê"
         If Unbombable.IndexOf(Map(X + 1, Y + 1, MapID)(0)) < 0 Then Map(X + 1, Y + 1, MapID) = "î"
 
-        Bbx.PlayWave(1, True)
+        Bbx.PlayWave(Sounds.Explosion, True)
         ' Find the first idle animation slot among 0..16. When all 17 are busy, the tiles and
         ' sound still change and only the animation is dropped.
         Dim Z As Integer = 0
@@ -69,7 +69,7 @@ Partial Public Class Form1
         If Unbombable.IndexOf(Map(X - 1, Y + 2, MapID)(0)) < 0 Then Map(X - 1, Y + 2, MapID) = "~050"
 
 
-        Bbx.PlayWave(1, True)
+        Bbx.PlayWave(Sounds.Explosion, True)
         ' Same slot search and placement as Detonate. The sprite is still anchored one tile up and
         ' left of the centre, although the fire reaches two tiles out.
         Dim Z As Integer = 0
@@ -249,7 +249,7 @@ Partial Public Class Form1
         MapID = WorldMapIndex(SGV.X, SGV.Y)
         Dim X As Integer
         ' -400 marks all four wind slots unused before the '&' scan refills up to three of them.
-        For X = 0 To 3 : WindLeft(X) = -400 : Next
+        For X = 0 To WINDSMAX : WindLeft(X) = -400 : Next
         ' Beasts from 10 up to 19 are parked far off the map at (-3200,-3200).
         For X = 10 To 19 : Beasts(X).X = -3200 : Beasts(X).Y = -3200 : Next
         HasDepth = False
@@ -494,7 +494,7 @@ Partial Public Class Form1
         End If
 
         ' Bullets from the previous map are discarded.
-        For X = 0 To 19 : Bullets(X).Activated = False : Next
+        For X = 0 To BULLETSMAX : Bullets(X).Activated = False : Next
 
         Dim Y As Integer
         ' CurWI starts at 0. Only the first three '&' tiles in row-major order become wind
