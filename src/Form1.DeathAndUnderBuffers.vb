@@ -19,14 +19,14 @@ Partial Public Class Form1
         Dim ScrTlx As Integer
         Dim ScrTly As Integer
         ' The loops are inclusive, so the extra row covers a partly scrolled tile. Near the bottom
-        ' that row is dropped, and the last row read is Pyramid.Y + 29. Reads stay within MY only
-        ' while Pyramid.Y is at most MY - SCRTLHGTEX.
-        If (Pyramid.Y + SCRTLHGTEX >= MY) Then
+        ' that row is dropped, and the last row read is ViewTile.Y + 29. Reads stay within MY only
+        ' while ViewTile.Y is at most MY - SCRTLHGTEX.
+        If (ViewTile.Y + SCRTLHGTEX >= MY) Then
             ScrTly = SCRTLHGTEX
         Else
             ScrTly = SCRTLHGT
         End If
-        If (Pyramid.X + SCRTLWIDEEX >= MX) Then
+        If (ViewTile.X + SCRTLWIDEEX >= MX) Then
             ScrTlx = SCRTLWIDEEX
         Else
             ScrTlx = SCRTLWIDE
@@ -35,22 +35,22 @@ Partial Public Class Form1
             For M = 0 To ScrTlx
                 ' Each cell string must be non-empty. If it starts with '!' or Chr(21), it needs a
                 ' second character, which gives the tile drawn.
-                TL = Map(Pyramid.X + M, Pyramid.Y + I, MapID)(0)
+                TL = Map(ViewTile.X + M, ViewTile.Y + I, MapID)(0)
                 If TL = "!"c Then
-                    TL = Map(Pyramid.X + M, Pyramid.Y + I, MapID)(1)
+                    TL = Map(ViewTile.X + M, ViewTile.Y + I, MapID)(1)
                     ' The tile code picks an atlas cell 1/128 wide and 1/64 high: column = code
                     ' Mod 128, row = code \ 128, and each Ts step moves down 8 rows. Code 65 with
                     ' Ts = 1 gives X = 65/128 and Y = 8/64.
                     X = (Asc(TL) Mod TOGGLEXYRATE) * dTX
                     Y = (8 * Ts + Asc(TL) \ TOGGLEXYRATE) * dTY
-                    ' Ito is the sub-tile scroll in twentieths of a tile, so Ito.X = 10 shifts the
+                    ' ViewOffset is the sub-tile scroll in twentieths of a tile, so ViewOffset.X = 10 shifts the
                     ' grid half a tile left. The colour is &HFFFF00 less 1280 per SecTick, which
                     ' takes 5 off the green byte per tick. SecTick = 10 gives green 205, and past
                     ' 51 the subtraction borrows from red.
-                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
-                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
-                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
-                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
+                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
+                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
+                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
+                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
                     MapVs(Lim + 4) = MapVs(Lim + 2)
                     MapVs(Lim + 5) = MapVs(Lim + 1)
                     Lim += 6
@@ -60,31 +60,31 @@ Partial Public Class Form1
                     TL = "!"c
                     X = (Asc(TL) Mod TOGGLEXYRATE) * dTX
                     Y = (8 * Ts + Asc(TL) \ TOGGLEXYRATE) * dTY
-                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.25 - Ito.X / 20.0) * TileStrideX, (I + 0.25 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
-                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.75 - Ito.X / 20.0) * TileStrideX, (I + 0.25 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + 1 / 256.0F, Y)
-                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.25 - Ito.X / 20.0) * TileStrideX, (I + 0.75 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTX)
-                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.75 - Ito.X / 20.0) * TileStrideX, (I + 0.75 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + 1 / 256.0F, Y + dTX)
+                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.25 - ViewOffset.X / 20.0) * TileStrideX, (I + 0.25 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
+                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.75 - ViewOffset.X / 20.0) * TileStrideX, (I + 0.25 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + 1 / 256.0F, Y)
+                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.25 - ViewOffset.X / 20.0) * TileStrideX, (I + 0.75 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTX)
+                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 0.75 - ViewOffset.X / 20.0) * TileStrideX, (I + 0.75 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + 1 / 256.0F, Y + dTX)
                     MapVs(Lim + 4) = MapVs(Lim + 2)
                     MapVs(Lim + 5) = MapVs(Lim + 1)
                     Lim += 6
                 ElseIf (TL = Chr(21)) Then
-                    TL = Map(Pyramid.X + M, Pyramid.Y + I, MapID)(1)
+                    TL = Map(ViewTile.X + M, ViewTile.Y + I, MapID)(1)
                     X = (Asc(TL) Mod TOGGLEXYRATE) * dTX
                     Y = (8 * Ts + Asc(TL) \ TOGGLEXYRATE) * dTY
-                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
-                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
-                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
-                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
+                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
+                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
+                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
+                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
                     MapVs(Lim + 4) = MapVs(Lim + 2)
                     MapVs(Lim + 5) = MapVs(Lim + 1)
                     Lim += 6
                 Else
                     X = (Asc(TL) Mod TOGGLEXYRATE) * dTX
                     Y = (8 * Ts + Asc(TL) \ TOGGLEXYRATE) * dTY
-                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
-                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
-                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
-                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - Ito.X / 20.0) * TileStrideX, (I + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
+                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y)
+                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y)
+                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((M - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X, Y + dTY)
+                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((M + 1 - ViewOffset.X / 20.0) * TileStrideX, (I + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, ((255 * 256) + (255 * 65536) - (1280 * SecTick)), X + dTX, Y + dTY)
                     MapVs(Lim + 4) = MapVs(Lim + 2)
                     MapVs(Lim + 5) = MapVs(Lim + 1)
                     Lim += 6
@@ -118,28 +118,28 @@ Partial Public Class Form1
             Dim Row As Integer
             Dim ScrTlx As Integer
             Dim ScrTly As Integer
-            If (Pyramid.Y + SCRTLHGTEX >= MY) Then
+            If (ViewTile.Y + SCRTLHGTEX >= MY) Then
                 ScrTly = SCRTLHGTEX
             Else
                 ScrTly = SCRTLHGT
             End If
-            If (Pyramid.X + SCRTLWIDEEX >= MX) Then
+            If (ViewTile.X + SCRTLWIDEEX >= MX) Then
                 ScrTlx = SCRTLWIDEEX
             Else
                 ScrTlx = SCRTLWIDE
             End If
             For Row = 0 To ScrTly
                 For Col = 0 To ScrTlx
-                    TL = Map(Pyramid.X + Col, Pyramid.Y + Row, MI)(0)
+                    TL = Map(ViewTile.X + Col, ViewTile.Y + Row, MI)(0)
                     ' This layer uses 64 columns and moves 2 rows per Ts step, so code 200 gives
                     ' column 8 and row 3.
                     X = (Convert.ToInt32(TL) Mod 64) * dTX
                     Y = (2 * Ts + Convert.ToInt32(TL) \ 64) * dTY
                     ' 128 in each of blue, green and red gives mid-grey.
-                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((Col - Ito.X / 20.0) * TileStrideX, (Row - Ito.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X, Y)
-                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((Col + 1 - Ito.X / 20.0) * TileStrideX, (Row - Ito.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X + dTX, Y)
-                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((Col - Ito.X / 20.0) * TileStrideX, (Row + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X, Y + dTY)
-                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((Col + 1 - Ito.X / 20.0) * TileStrideX, (Row + 1 - Ito.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X + dTX, Y + dTY)
+                    MapVs(Lim) = New Direct3D.CustomVertex.TransformedColoredTextured((Col - ViewOffset.X / 20.0) * TileStrideX, (Row - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X, Y)
+                    MapVs(Lim + 1) = New Direct3D.CustomVertex.TransformedColoredTextured((Col + 1 - ViewOffset.X / 20.0) * TileStrideX, (Row - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X + dTX, Y)
+                    MapVs(Lim + 2) = New Direct3D.CustomVertex.TransformedColoredTextured((Col - ViewOffset.X / 20.0) * TileStrideX, (Row + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X, Y + dTY)
+                    MapVs(Lim + 3) = New Direct3D.CustomVertex.TransformedColoredTextured((Col + 1 - ViewOffset.X / 20.0) * TileStrideX, (Row + 1 - ViewOffset.Y / 20.0) * TileStrideY, 0, 1, (128 + (128 * 256) + (128 * 65536)), X + dTX, Y + dTY)
                     MapVs(Lim + 4) = MapVs(Lim + 2)
                     MapVs(Lim + 5) = MapVs(Lim + 1)
                     Lim += 6

@@ -27,18 +27,18 @@ Partial Public Class Form1
 
         Dim M As Char, TexX As Single, TexY As Single, J As Integer, iX As Integer, iXMX As Integer, iY As Integer, iYMY As Integer, Shake As Single
         ' An extra row fills in the part of a tile that scrolling reveals. At the bottom edge it
-        ' is dropped, so Pyramid.Y + iY stays within the map.
-        If (Pyramid.Y + SCRTLHGTEX) >= MY Then iYMY = SCRTLHGTEX Else iYMY = SCRTLHGT
-        If (Pyramid.X + SCRTLWIDEEX) >= MX Then iXMX = SCRTLWIDEEX Else iXMX = SCRTLWIDE
+        ' is dropped, so ViewTile.Y + iY stays within the map.
+        If (ViewTile.Y + SCRTLHGTEX) >= MY Then iYMY = SCRTLHGTEX Else iYMY = SCRTLHGT
+        If (ViewTile.X + SCRTLWIDEEX) >= MX Then iXMX = SCRTLWIDEEX Else iXMX = SCRTLWIDE
         ' The map moves 4 pixels up-left on even ticks and 4 down-right on odd ticks, and stays
         ' still when there is no alert.
         If AlertEnable Then Shake = -4 + 8 * (Tick Mod 2) Else Shake = 0
 
         For iY = 0 To iYMY
             For iX = 0 To iXMX
-                M = Map(Pyramid.X + iX, Pyramid.Y + iY, MapID).Chars(0)
+                M = Map(ViewTile.X + iX, ViewTile.Y + iY, MapID).Chars(0)
                 If M = "}"c AndAlso DepthMark >= 0 Then
-                    M = Map(Pyramid.X + iX, Pyramid.Y + iY, DepthMark).Chars(0)
+                    M = Map(ViewTile.X + iX, ViewTile.Y + iY, DepthMark).Chars(0)
                     ' The atlas cell comes from the character code. Code 200 gives column 200 Mod
                     ' 128 = 72 and row offset 200 \ 128 = 1. Ts picks a band of 8 rows and Act a
                     ' pair of rows within it.
@@ -48,10 +48,10 @@ Partial Public Class Form1
                     ' A "}" cell with DepthMark >= 0 draws the glyph found at the same position in
                     ' layer DepthMark, at half brightness (&H808080). With a negative DepthMark it
                     ' falls through to the last branch and draws "}" itself.
-                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX, TexY)
-                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX + dTX, TexY)
-                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX, TexY + dTY)
-                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (Ito.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX + dTX, TexY + dTY)
+                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX, TexY)
+                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX + dTX, TexY)
+                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX, TexY + dTY)
+                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &H808080, TexX + dTX, TexY + dTY)
                     MapVs(J + 4) = MapVs(J + 2)
                     ' Vertices 0..3 are top-left, top-right, bottom-left and bottom-right. Copying
                     ' 2 and 1 makes the triangles (0,1,2) and (3,2,1), so each quad takes exactly
@@ -61,14 +61,14 @@ Partial Public Class Form1
                 ElseIf M = "!"c Then
                     ' "!" and Chr(&H15) cells need at least two characters. Every other cell needs
                     ' at least one.
-                    M = Map(Pyramid.X + iX, Pyramid.Y + iY, MapID).Chars(1)
+                    M = Map(ViewTile.X + iX, ViewTile.Y + iY, MapID).Chars(1)
 
                     TexX = (Asc(M) Mod TOGGLEXYRATE) * dTX
                     TexY = (8 * Ts + 2 * Act + (Asc(M) \ TOGGLEXYRATE)) * dTY
-                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
-                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
-                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
-                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (Ito.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
+                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
+                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
+                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
+                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
                     MapVs(J + 4) = MapVs(J + 2)
                     MapVs(J + 5) = MapVs(J + 1)
                     J += 6
@@ -79,32 +79,32 @@ Partial Public Class Form1
                     M = "!"c
                     TexX = (Asc(M) Mod TOGGLEXYRATE) * dTX
                     TexY = (8 * Ts + 2 * Act + (Asc(M) \ TOGGLEXYRATE)) * dTY
-                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.25) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.25) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
-                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.75) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.25) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX / 2, TexY)
-                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.25) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.75) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTX)
-                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 0.75 - (Ito.X / 20)) * TileStrideX + Shake), CSng((iY + 0.75 - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX / 2, TexY + dTX)
+                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.25) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.25) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
+                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.75) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.25) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX / 2, TexY)
+                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 0.25) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 0.75) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTX)
+                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 0.75 - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng((iY + 0.75 - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX / 2, TexY + dTX)
                     MapVs(J + 4) = MapVs(J + 2)
                     MapVs(J + 5) = MapVs(J + 1)
                     J += 6
                 ElseIf M = Chr(&H15) Then
-                    M = Map(Pyramid.X + iX, Pyramid.Y + iY, MapID).Chars(1)
+                    M = Map(ViewTile.X + iX, ViewTile.Y + iY, MapID).Chars(1)
 
                     TexX = (Asc(M) Mod TOGGLEXYRATE) * dTX
                     TexY = (8 * Ts + 2 * Act + (Asc(M) \ TOGGLEXYRATE)) * dTY
-                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
-                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
-                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
-                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (Ito.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
+                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
+                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
+                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
+                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
                     MapVs(J + 4) = MapVs(J + 2)
                     MapVs(J + 5) = MapVs(J + 1)
                     J += 6
                 Else
                     TexX = (Asc(M) Mod TOGGLEXYRATE) * dTX
                     TexY = (8 * Ts + 2 * Act + (Asc(M) \ TOGGLEXYRATE)) * dTY
-                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
-                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
-                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (Ito.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
-                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (Ito.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (Ito.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
+                    MapVs(J) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY)
+                    MapVs(J + 1) = New CustomVertex.TransformedColoredTextured(CSng(((iX + 1) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY)
+                    MapVs(J + 2) = New CustomVertex.TransformedColoredTextured(CSng(((iX) - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng(((iY + 1) - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX, TexY + dTY)
+                    MapVs(J + 3) = New CustomVertex.TransformedColoredTextured(CSng((iX + 1 - (ViewOffset.X / 20)) * TileStrideX + Shake), CSng((iY + 1 - (ViewOffset.Y / 20)) * TileStrideY + Shake), 0, 1, &HFFFFFF, TexX + dTX, TexY + dTY)
                     MapVs(J + 4) = MapVs(J + 2)
                     MapVs(J + 5) = MapVs(J + 1)
                     J += 6

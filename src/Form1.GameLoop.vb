@@ -25,28 +25,28 @@ Partial Public Class Form1
 
         Dispmode = DispModes.MainMenu
 
-        Dim Saudi(19) As String
-        Saudi(0) = Application.StartupPath & "\files\wheeze.wav"
-        Saudi(1) = Application.StartupPath & "\files\exposion.wav"
-        Saudi(2) = Application.StartupPath & "\files\curta.wav"
-        Saudi(3) = Application.StartupPath & "\files\kinky.wav"
-        Saudi(4) = Application.StartupPath & "\files\kabom.wav"
-        Saudi(5) = Application.StartupPath & "\files\musk.wav"
-        Saudi(6) = Application.StartupPath & "\files\sbatter.wav"
-        Saudi(7) = Application.StartupPath & "\files\unloc.wav"
-        Saudi(8) = Application.StartupPath & "\files\whp.wav"
-        Saudi(9) = Application.StartupPath & "\files\argh.wav"
-        Saudi(10) = Application.StartupPath & "\files\augh.wav"
-        Saudi(11) = Application.StartupPath & "\files\aghh.wav"
-        Saudi(12) = Application.StartupPath & "\files\egh.wav"
-        Saudi(13) = Application.StartupPath & "\files\ogh.wav"
-        Saudi(14) = Application.StartupPath & "\files\ugh.wav"
-        Saudi(15) = Application.StartupPath & "\files\fanbl.wav"
-        Saudi(16) = Application.StartupPath & "\files\plug.wav"
-        Saudi(17) = Application.StartupPath & "\files\clock.wav"
-        Saudi(18) = Application.StartupPath & "\files\picpic.wav"
-        Saudi(19) = Application.StartupPath & "\files\ahhh.wav"
-        Bbx = New Sonic3(Me.Handle, Saudi)
+        Dim SoundFiles(19) As String
+        SoundFiles(0) = Application.StartupPath & "\files\wheeze.wav"
+        SoundFiles(1) = Application.StartupPath & "\files\exposion.wav"
+        SoundFiles(2) = Application.StartupPath & "\files\curta.wav"
+        SoundFiles(3) = Application.StartupPath & "\files\kinky.wav"
+        SoundFiles(4) = Application.StartupPath & "\files\kabom.wav"
+        SoundFiles(5) = Application.StartupPath & "\files\musk.wav"
+        SoundFiles(6) = Application.StartupPath & "\files\sbatter.wav"
+        SoundFiles(7) = Application.StartupPath & "\files\unloc.wav"
+        SoundFiles(8) = Application.StartupPath & "\files\whp.wav"
+        SoundFiles(9) = Application.StartupPath & "\files\argh.wav"
+        SoundFiles(10) = Application.StartupPath & "\files\augh.wav"
+        SoundFiles(11) = Application.StartupPath & "\files\aghh.wav"
+        SoundFiles(12) = Application.StartupPath & "\files\egh.wav"
+        SoundFiles(13) = Application.StartupPath & "\files\ogh.wav"
+        SoundFiles(14) = Application.StartupPath & "\files\ugh.wav"
+        SoundFiles(15) = Application.StartupPath & "\files\fanbl.wav"
+        SoundFiles(16) = Application.StartupPath & "\files\plug.wav"
+        SoundFiles(17) = Application.StartupPath & "\files\clock.wav"
+        SoundFiles(18) = Application.StartupPath & "\files\picpic.wav"
+        SoundFiles(19) = Application.StartupPath & "\files\ahhh.wav"
+        Bbx = New Sonic3(Me.Handle, SoundFiles)
         Bbx.SetMusicVolume(10)
         Bbx.SetWaveVolume(90)
 
@@ -70,7 +70,7 @@ Partial Public Class Form1
         Next
         ' The save point starts at the spawn, so a death before any screen change returns here.
         Self = New Point(960, 1160) : SGV = New Point(0, 0)
-        Pyramid.X = 30 : Pyramid.Y = 35
+        ViewTile.X = 30 : ViewTile.Y = 35
         Controlling = -1
         MapID = 0
         SavePointSelf = Self : SavePointSGV = SGV

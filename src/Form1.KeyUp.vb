@@ -151,8 +151,8 @@ Partial Public Class Form1
             If DlgTimer = 0 Then
                 ' CusText(0) holds the segments still to come, separated by "|". With none left
                 ' the dialogue ends.
-                Dim tener As Integer = CusText(0).IndexOf("|"c)
-                If (tener = -1) Then
+                Dim SeparatorIndex As Integer = CusText(0).IndexOf("|"c)
+                If (SeparatorIndex = -1) Then
                     ' Key-ups during dialogue are consumed by this branch. The movement flags are
                     ' cleared here because a direction held when the dialogue opened would never
                     ' see its release in the gameplay branch.
@@ -164,7 +164,7 @@ Partial Public Class Form1
                 Else
                     ' Drops the shown segment and its "|". For example, "Hi|Menu..." becomes
                     ' "Menu...".
-                    CusText(0) = CusText(0).Substring(tener + 1)
+                    CusText(0) = CusText(0).Substring(SeparatorIndex + 1)
                     ' A segment that starts with neither "Menu" nor "Event" stays in TalkingTime
                     ' and is shown next.
                     If CusText(0).StartsWith("Menu") Then 'Start a new menu

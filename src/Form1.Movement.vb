@@ -126,7 +126,7 @@ MvtAfterMvt:
 
             If (Tick Mod 1) = 0 Then
                 If SelfLift = &HFF Then
-                    If MUDGEN.IndexOf(Terrain(0)) >= 0 OrElse MUDGEN.IndexOf(Terrain(1)) >= 0 OrElse MUDGEN.IndexOf(Terrain(2)) >= 0 OrElse MUDGEN.IndexOf(Terrain(3)) >= 0 Then
+                    If CurrentChars.IndexOf(Terrain(0)) >= 0 OrElse CurrentChars.IndexOf(Terrain(1)) >= 0 OrElse CurrentChars.IndexOf(Terrain(2)) >= 0 OrElse CurrentChars.IndexOf(Terrain(3)) >= 0 Then
                         Dim I As Integer, CountA As Integer, CountB As Integer, CountC As Integer, CountD As Integer
                         For I = 0 To 3
                             If Terrain(I) = "v"c OrElse Terrain(I) = ChrW(&H1C) Then
@@ -307,42 +307,42 @@ MvtSkipComplexMvt:
         End If
 
         If Controlling >= 0 Then
-            Pyramid.X = Bullets(Controlling).X \ 20 - 20
-            Pyramid.Y = Bullets(Controlling).Y \ 20 - 15
-            Ito.X = Bullets(Controlling).X Mod 20
-            Ito.Y = Bullets(Controlling).Y Mod 20
-            If Pyramid.X < 0 Then
-                Pyramid.X = 0
-                Ito.X = 0
-            ElseIf Pyramid.X >= 80 Then
-                Pyramid.X = 80
-                Ito.X = 0
+            ViewTile.X = Bullets(Controlling).X \ 20 - 20
+            ViewTile.Y = Bullets(Controlling).Y \ 20 - 15
+            ViewOffset.X = Bullets(Controlling).X Mod 20
+            ViewOffset.Y = Bullets(Controlling).Y Mod 20
+            If ViewTile.X < 0 Then
+                ViewTile.X = 0
+                ViewOffset.X = 0
+            ElseIf ViewTile.X >= 80 Then
+                ViewTile.X = 80
+                ViewOffset.X = 0
             End If
-            If Pyramid.Y < 0 Then
-                Pyramid.Y = 0
-                Ito.Y = 0
-            ElseIf Pyramid.Y >= 60 Then
-                Pyramid.Y = 60
-                Ito.Y = 0
+            If ViewTile.Y < 0 Then
+                ViewTile.Y = 0
+                ViewOffset.Y = 0
+            ElseIf ViewTile.Y >= 60 Then
+                ViewTile.Y = 60
+                ViewOffset.Y = 0
             End If
         Else
-            Pyramid.X = Self.X \ 20 - 20
-            Pyramid.Y = Self.Y \ 20 - 15
-            Ito.X = Self.X Mod 20
-            Ito.Y = Self.Y Mod 20
-            If Pyramid.X < 0 Then
-                Pyramid.X = 0
-                Ito.X = 0
-            ElseIf Pyramid.X >= 80 Then
-                Pyramid.X = 80
-                Ito.X = 0
+            ViewTile.X = Self.X \ 20 - 20
+            ViewTile.Y = Self.Y \ 20 - 15
+            ViewOffset.X = Self.X Mod 20
+            ViewOffset.Y = Self.Y Mod 20
+            If ViewTile.X < 0 Then
+                ViewTile.X = 0
+                ViewOffset.X = 0
+            ElseIf ViewTile.X >= 80 Then
+                ViewTile.X = 80
+                ViewOffset.X = 0
             End If
-            If Pyramid.Y < 0 Then
-                Pyramid.Y = 0
-                Ito.Y = 0
-            ElseIf Pyramid.Y >= 60 Then
-                Pyramid.Y = 60
-                Ito.Y = 0
+            If ViewTile.Y < 0 Then
+                ViewTile.Y = 0
+                ViewOffset.Y = 0
+            ElseIf ViewTile.Y >= 60 Then
+                ViewTile.Y = 60
+                ViewOffset.Y = 0
             End If
         End If
 
@@ -436,7 +436,7 @@ MvtSkipComplexMvt:
         If Y Mod 20 <= 20 - SpecSize Then DownCollDet = False
     End Function
 
-    Private Sub FormD_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub Form1_DirectionKeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then
             If ExitCooldown > 0 Then
                 Running = False

@@ -29,57 +29,57 @@ Partial Public Class Form1
 		If WeaponCycler = 5 Then W = &HFF80 Else W = &HFFFFFF
 
 
-		' Left subtracts SecTick from Pyramid.X, so the quad sits SecTick * TileStrideX further
+		' Left subtracts SecTick from ViewTile.X, so the quad sits SecTick * TileStrideX further
 		' right. With SecTick 2 and a stride of 32, that is 64 units. Right adds it instead, and
 		' down and up do the same on Y.
 		If ScrollDir = 0 Then																						' SCROLL LEFT
-			' Screen x is (worldX - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX. With X
-			' 100, Ito.X 40, stride 32 and Pyramid.X 1, that gives 60 * 32 / 20 - 32 = 64. Z is
+			' Screen x is (worldX - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX. With X
+			' 100, ViewOffset.X 40, stride 32 and ViewTile.X 1, that gives 60 * 32 / 20 - 32 = 64. Z is
 			' never assigned, so depth is 0, and the 1 is the reciprocal-w of a pre-transformed
 			' vertex.
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - ((Pyramid.X - SecTick) * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, SDir / 16, 0)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X - SecTick) * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, SDir / 16, 0)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - ((Pyramid.X - SecTick) * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X - SecTick) * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - ((Pyramid.X - SecTick) * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, SDir / 16, 0.125)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X - SecTick) * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, SDir / 16, 0.125)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - ((Pyramid.X - SecTick) * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X - SecTick) * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
 			' Corners run 0 top-left, 1 top-right, 2 bottom-left, 3 bottom-right. Copying 2 and 1
 			' makes the second triangle run 3, 2, 1, the same turning order as the first.
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 		ElseIf ScrollDir = 1 Then																					' SCROLL DOWN
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y - SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y - SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y - SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y - SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y - SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0.125)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y - SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0.125)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y - SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y - SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 		ElseIf ScrollDir = 2 Then																					' SCROLL RIGHT
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - ((Pyramid.X + SecTick) * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, SDir / 16, 0)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X + SecTick) * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, SDir / 16, 0)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - ((Pyramid.X + SecTick) * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X + SecTick) * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - ((Pyramid.X + SecTick) * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, SDir / 16, 0.125)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X + SecTick) * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, SDir / 16, 0.125)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - ((Pyramid.X + SecTick) * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - ((ViewTile.X + SecTick) * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 		ElseIf ScrollDir = 3 Then																					' SCROLL UP
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y + SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y + SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y + SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y + SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y + SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0.125)
+				((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y + SecTick) * TileStrideY), Z, 1, W, SDir / 16, 0.125)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - ((Pyramid.Y + SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
+				((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - ((ViewTile.Y + SecTick) * TileStrideY), Z, 1, W, (SDir + 1) / 16, 0.125)
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 		End If
@@ -104,13 +104,13 @@ Partial Public Class Form1
 		' These quads use texture row 0.375 to 0.5 and column SDir, so they turn with the player.
 		For i = 0 To LIFTSMAX																								' BULLET SWAMP
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.375)
+				((Skilift(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.375)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.375)
+				((Skilift(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.375)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.5)
+				((Skilift(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.5)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.5)
+				((Skilift(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.5)
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 			t += 6
@@ -120,13 +120,13 @@ Partial Public Class Form1
 		' eighths.
 		For i = 0 To 19																								' BULLET SWAMP
 			MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.75, BeastSet / 8)
+				((Skilift(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.75, BeastSet / 8)
 			MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.8125, BeastSet / 8)
+				((Skilift(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.8125, BeastSet / 8)
 			MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.75, (BeastSet + 1) / 8)
+				((Skilift(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.75, (BeastSet + 1) / 8)
 			MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-				((Skilift(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Skilift(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.8125, (BeastSet + 1) / 8)
+				((Skilift(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Skilift(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), 0.8125, (BeastSet + 1) / 8)
 			MapVs(t + 4) = MapVs(t + 2)
 			MapVs(t + 5) = MapVs(t + 1)
 			t += 6
@@ -139,13 +139,13 @@ Partial Public Class Form1
 				' Element selects the column, in sixteenths, on the bottom texture row, 0.875 to
 				' 1.
 				MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-					((Bullets(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Bullets(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Bullets(i).Element / 16, 0.875)
+					((Bullets(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Bullets(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Bullets(i).Element / 16, 0.875)
 				MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-					((Bullets(i).X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Bullets(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Bullets(i).Element + 1) / 16, 0.875)
+					((Bullets(i).X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Bullets(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Bullets(i).Element + 1) / 16, 0.875)
 				MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-					((Bullets(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Bullets(i).Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Bullets(i).Element / 16, 1)
+					((Bullets(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Bullets(i).Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Bullets(i).Element / 16, 1)
 				MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-					((Bullets(i).X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Bullets(i).Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Bullets(i).Element + 1) / 16, 1)
+					((Bullets(i).X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Bullets(i).Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Bullets(i).Element + 1) / 16, 1)
 				MapVs(t + 4) = MapVs(t + 2)
 				MapVs(t + 5) = MapVs(t + 1)
 				t += 6
@@ -153,13 +153,13 @@ Partial Public Class Form1
 		Next i
 
 		MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-			((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0)
+			((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0)
 		MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-			((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0)
+			((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0)
 		MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-			((Self.X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.125)
+			((Self.X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), SDir / 16, 0.125)
 		MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-			((Self.X + 16 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Self.Y + 16 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.125)
+			((Self.X + 16 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Self.Y + 16 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (SDir + 1) / 16, 0.125)
 		MapVs(t + 4) = MapVs(t + 2)
 		MapVs(t + 5) = MapVs(t + 1)
 		t += 6
@@ -176,13 +176,13 @@ Partial Public Class Form1
 				If Darksiders(i).Activated = True Then
 					' Darksiders use texture row 0.125 to 0.25, with Drxn as the column.
 					MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-						((Darksiders(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Darksiders(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Darksiders(i).Drxn / 16, 0.125)
+						((Darksiders(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Darksiders(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Darksiders(i).Drxn / 16, 0.125)
 					MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-						((Darksiders(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Darksiders(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Darksiders(i).Drxn + 1) / 16, 0.125)
+						((Darksiders(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Darksiders(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Darksiders(i).Drxn + 1) / 16, 0.125)
 					MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-						((Darksiders(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Darksiders(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Darksiders(i).Drxn / 16, 0.25)
+						((Darksiders(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Darksiders(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Darksiders(i).Drxn / 16, 0.25)
 					MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-						((Darksiders(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Darksiders(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Darksiders(i).Drxn + 1) / 16, 0.25)
+						((Darksiders(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Darksiders(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Darksiders(i).Drxn + 1) / 16, 0.25)
 					MapVs(t + 4) = MapVs(t + 2)
 					MapVs(t + 5) = MapVs(t + 1)
 					t += 6
@@ -199,13 +199,13 @@ Partial Public Class Form1
 			While i <= LIGHTSIDERMAX AndAlso Lightsiders(i).MI <= MapID										' LIGHTSIDER OPTIMIZATION
 				If Lightsiders(i).Activated = True Then
 					MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-						((Lightsiders(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Lightsiders(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Lightsiders(i).Drxn / 16, 0.25)
+						((Lightsiders(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Lightsiders(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Lightsiders(i).Drxn / 16, 0.25)
 					MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-						((Lightsiders(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Lightsiders(i).Y - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Lightsiders(i).Drxn + 1) / 16, 0.25)
+						((Lightsiders(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Lightsiders(i).Y - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Lightsiders(i).Drxn + 1) / 16, 0.25)
 					MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-						((Lightsiders(i).X - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Lightsiders(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Lightsiders(i).Drxn / 16, 0.375)
+						((Lightsiders(i).X - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Lightsiders(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), Lightsiders(i).Drxn / 16, 0.375)
 					MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-						((Lightsiders(i).X + 20 - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX), ((Lightsiders(i).Y + 20 - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Lightsiders(i).Drxn + 1) / 16, 0.375)
+						((Lightsiders(i).X + 20 - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX), ((Lightsiders(i).Y + 20 - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY), Z, 1, &HFFFFFF - (5 * SecTick), (Lightsiders(i).Drxn + 1) / 16, 0.375)
 					MapVs(t + 4) = MapVs(t + 2)
 					MapVs(t + 5) = MapVs(t + 1)
 					t += 6
@@ -223,13 +223,13 @@ Partial Public Class Form1
 				' + 14), so the quad spins as SAng, in radians, changes. At SAng 0 the corners sit
 				' at (14, 0), (0, 14), (0, -14) and (-14, 0) from the centre.
 				MapVs(t) = New CustomVertex.TransformedColoredTextured( _
-					(((StarSplash(i).X + 14 + 14 * Math.Cos(SAng(i)) - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX)), CSng((((StarSplash(i).Y + 14) - (14 * Math.Sin(SAng(i))) - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 1 / 16, 0.5)
+					(((StarSplash(i).X + 14 + 14 * Math.Cos(SAng(i)) - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX)), CSng((((StarSplash(i).Y + 14) - (14 * Math.Sin(SAng(i))) - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 1 / 16, 0.5)
 				MapVs(t + 1) = New CustomVertex.TransformedColoredTextured( _
-					(((StarSplash(i).X + 14 + 14 * Math.Sin(SAng(i)) - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX)), CSng(((StarSplash(i).Y + 14 + 14 * Math.Cos(SAng(i)) - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 2 / 16, 0.5)
+					(((StarSplash(i).X + 14 + 14 * Math.Sin(SAng(i)) - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX)), CSng(((StarSplash(i).Y + 14 + 14 * Math.Cos(SAng(i)) - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 2 / 16, 0.5)
 				MapVs(t + 2) = New CustomVertex.TransformedColoredTextured( _
-					(((StarSplash(i).X + 14 - 14 * Math.Sin(SAng(i)) - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX)), CSng((((StarSplash(i).Y + 14) - (14 * Math.Cos(SAng(i))) - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 1 / 16, 0.625)
+					(((StarSplash(i).X + 14 - 14 * Math.Sin(SAng(i)) - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX)), CSng((((StarSplash(i).Y + 14) - (14 * Math.Cos(SAng(i))) - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 1 / 16, 0.625)
 				MapVs(t + 3) = New CustomVertex.TransformedColoredTextured( _
-					(((StarSplash(i).X + 14 - 14 * Math.Cos(SAng(i)) - Ito.X) * TileStrideX / 20) - (Pyramid.X * TileStrideX)), CSng(((StarSplash(i).Y + 14 + 14 * Math.Sin(SAng(i)) - Ito.Y) * TileStrideY / 20) - (Pyramid.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 2 / 16, 0.625)
+					(((StarSplash(i).X + 14 - 14 * Math.Cos(SAng(i)) - ViewOffset.X) * TileStrideX / 20) - (ViewTile.X * TileStrideX)), CSng(((StarSplash(i).Y + 14 + 14 * Math.Sin(SAng(i)) - ViewOffset.Y) * TileStrideY / 20) - (ViewTile.Y * TileStrideY)), Z, 1, &HFFFFFF - (5 * SecTick), 2 / 16, 0.625)
 				MapVs(t + 4) = MapVs(t + 2)
 				MapVs(t + 5) = MapVs(t + 1)
 				t += 6

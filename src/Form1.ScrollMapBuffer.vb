@@ -33,17 +33,17 @@ Partial Public Class Form1
         Dim iMax As Integer
         Dim jMax As Integer
 
-        ' Rows are counted from Pyramid.Y. Once Pyramid.Y + SCRTLHGTEX reaches MY the count
+        ' Rows are counted from ViewTile.Y. Once ViewTile.Y + SCRTLHGTEX reaches MY the count
         ' switches to SCRTLHGTEX, and the same test on X picks the column count. Both tests use
-        ' Pyramid whatever ScrollDir is. The loops are inclusive, so iMax + 1 rows and jMax + 1
+        ' ViewTile whatever ScrollDir is. The loops are inclusive, so iMax + 1 rows and jMax + 1
         ' columns are built.
-        If (Pyramid.Y + SCRTLHGTEX) >= MY Then
+        If (ViewTile.Y + SCRTLHGTEX) >= MY Then
             iMax = SCRTLHGTEX
         Else
             iMax = SCRTLHGT
         End If
 
-        If (Pyramid.X + SCRTLWIDEEX) >= MX Then
+        If (ViewTile.X + SCRTLWIDEEX) >= MX Then
             jMax = SCRTLWIDEEX
         Else
             jMax = SCRTLWIDE
@@ -56,11 +56,11 @@ Partial Public Class Form1
                     ' Columns below SecTick come from the right end of MapID, and the rest come
                     ' from MapPrev shifted right by SecTick. With SecTick = 3, j = 0 to 2 read
                     ' MapID columns MX - 4 to MX - 2, and j = 3 reads MapPrev column 0. Columns
-                    ' here ignore Pyramid.X; only rows are offset by Pyramid.Y.
+                    ' here ignore ViewTile.X; only rows are offset by ViewTile.Y.
                     If j < SecTick Then
-                        ch = Map(MX + j - SecTick - 1, Pyramid.Y + i, MapID).Chars(0)
+                        ch = Map(MX + j - SecTick - 1, ViewTile.Y + i, MapID).Chars(0)
                     Else
-                        ch = Map(j - SecTick, Pyramid.Y + i, MapPrev).Chars(0)
+                        ch = Map(j - SecTick, ViewTile.Y + i, MapPrev).Chars(0)
                     End If
 
                     ' The first character is either a tile code or a flag. For Chr(33) and Chr(21)
@@ -69,9 +69,9 @@ Partial Public Class Form1
                     ' non-empty, because Chars(0) is always read.
                     If ch = Chr(33) Then
                         If j < SecTick Then
-                            ch = Map(MX + j - SecTick - 1, Pyramid.Y + i, MapID).Chars(1)
+                            ch = Map(MX + j - SecTick - 1, ViewTile.Y + i, MapID).Chars(1)
                         Else
-                            ch = Map(j - SecTick, Pyramid.Y + i, MapPrev).Chars(1)
+                            ch = Map(j - SecTick, ViewTile.Y + i, MapPrev).Chars(1)
                         End If
                         ' The character code selects an atlas cell: column Asc Mod TOGGLEXYRATE,
                         ' and row Asc \ TOGGLEXYRATE pushed down by TOGGLEXYRATE * Ts rows. If
@@ -79,14 +79,14 @@ Partial Public Class Form1
                         ' 16 + 4 = 20, so locX = dTX and locY = 20 * dTY.
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        ' Positions are screen pixels because the vertices are pretransformed. Ito
+                        ' Positions are screen pixels because the vertices are pretransformed. ViewOffset
                         ' / 20 is floating division, so its fraction shifts the grid by part of a
-                        ' tile. For example, Ito.X = 10 puts column j = 2 at 1.5 * TileStrideX.
+                        ' tile. For example, ViewOffset.X = 10 puts column j = 2 at 1.5 * TileStrideX.
                         ' Integer division here would make the scroll move in whole tiles only.
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         ' Vertices 0, 1, 2 form one triangle, and 3, 2, 1 form the other. Both
                         ' triangles then run in the same winding order, so culling treats them
                         ' alike.
@@ -101,38 +101,38 @@ Partial Public Class Form1
                         locX = ((Asc(ch) Mod TOGGLEXYRATE)) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
                         ' The marker covers the middle half of the tile, from 0.25 to 0.75 on each
-                        ' axis. With TileStrideX = 32, j = 0 and Ito.X = 0, it spans pixels 8 to
+                        ' axis. With TileStrideX = 32, j = 0 and ViewOffset.X = 0, it spans pixels 8 to
                         ' 24. Its texture span is a fixed 0.00390625 across and dTX down, unlike
                         ' the tile quads.
-                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
+                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     ElseIf ch = Chr(21) Then
                         If j < SecTick Then
-                            ch = Map(MX + j - SecTick - 1, Pyramid.Y + i, MapID).Chars(1)
+                            ch = Map(MX + j - SecTick - 1, ViewTile.Y + i, MapID).Chars(1)
                         Else
-                            ch = Map(j - SecTick, Pyramid.Y + i, MapPrev).Chars(1)
+                            ch = Map(j - SecTick, ViewTile.Y + i, MapPrev).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     Else
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -144,25 +144,25 @@ Partial Public Class Form1
                 For j = 0 To jMax
                     ' This is the same split on rows. With SecTick = 2, i = 0 and 1 read MapID
                     ' rows MY - 3 and MY - 2, and i = 2 reads MapPrev row 0. Rows here ignore
-                    ' Pyramid.Y; only columns are offset by Pyramid.X.
+                    ' ViewTile.Y; only columns are offset by ViewTile.X.
                     If i < SecTick Then
-                        ch = Map(Pyramid.X + j, MY + i - SecTick - 1, MapID).Chars(0)
+                        ch = Map(ViewTile.X + j, MY + i - SecTick - 1, MapID).Chars(0)
                     Else
-                        ch = Map(Pyramid.X + j, i - SecTick, MapPrev).Chars(0)
+                        ch = Map(ViewTile.X + j, i - SecTick, MapPrev).Chars(0)
                     End If
 
                     If ch = Chr(33) Then
                         If i < SecTick Then
-                            ch = Map(Pyramid.X + j, MY + i - SecTick - 1, MapID).Chars(1)
+                            ch = Map(ViewTile.X + j, MY + i - SecTick - 1, MapID).Chars(1)
                         Else
-                            ch = Map(Pyramid.X + j, i - SecTick, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j, i - SecTick, MapPrev).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -170,35 +170,35 @@ Partial Public Class Form1
                         ch = Chr(33)
                         locX = ((Asc(ch) Mod TOGGLEXYRATE)) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
+                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     ElseIf ch = Chr(21) Then
                         If i < SecTick Then
-                            ch = Map(Pyramid.X + j, MY + i - SecTick - 1, MapID).Chars(1)
+                            ch = Map(ViewTile.X + j, MY + i - SecTick - 1, MapID).Chars(1)
                         Else
-                            ch = Map(Pyramid.X + j, i - SecTick, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j, i - SecTick, MapPrev).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     Else
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -208,28 +208,28 @@ Partial Public Class Form1
         ElseIf ScrollDir = 2 Then
             For i = 0 To iMax
                 For j = 0 To jMax
-                    ' MapPrev is shifted left by SecTick from Pyramid.X, and the trailing columns
+                    ' MapPrev is shifted left by SecTick from ViewTile.X, and the trailing columns
                     ' come from MapID. At j = SCRTLWIDE - SecTick the MapID column is 1, rising by
                     ' one per column. When SecTick is 0, columns up to SCRTLWIDE - 1 all come from
                     ' MapPrev.
                     If j < SCRTLWIDE - SecTick Then
-                        ch = Map(Pyramid.X + j + SecTick, Pyramid.Y + i, MapPrev).Chars(0)
+                        ch = Map(ViewTile.X + j + SecTick, ViewTile.Y + i, MapPrev).Chars(0)
                     Else
-                        ch = Map(j + SecTick - SCRTLWIDE + 1, Pyramid.Y + i, MapID).Chars(0)
+                        ch = Map(j + SecTick - SCRTLWIDE + 1, ViewTile.Y + i, MapID).Chars(0)
                     End If
 
                     If ch = Chr(33) Then
                         If j < SCRTLWIDE - SecTick Then
-                            ch = Map(Pyramid.X + j + SecTick, Pyramid.Y + i, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j + SecTick, ViewTile.Y + i, MapPrev).Chars(1)
                         Else
-                            ch = Map(j + SecTick - SCRTLWIDE + 1, Pyramid.Y + i, MapID).Chars(1)
+                            ch = Map(j + SecTick - SCRTLWIDE + 1, ViewTile.Y + i, MapID).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -237,35 +237,35 @@ Partial Public Class Form1
                         ch = Chr(33)
                         locX = ((Asc(ch) Mod TOGGLEXYRATE)) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
+                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     ElseIf ch = Chr(21) Then
                         If j < SCRTLWIDE - SecTick Then
-                            ch = Map(Pyramid.X + j + SecTick, Pyramid.Y + i, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j + SecTick, ViewTile.Y + i, MapPrev).Chars(1)
                         Else
-                            ch = Map(j + SecTick - SCRTLWIDE + 1, Pyramid.Y + i, MapID).Chars(1)
+                            ch = Map(j + SecTick - SCRTLWIDE + 1, ViewTile.Y + i, MapID).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     Else
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -276,25 +276,25 @@ Partial Public Class Form1
             For i = 0 To iMax
                 For j = 0 To jMax
                     ' This is the same split on rows. At i = SCRTLHGT - SecTick the MapID row is
-                    ' 1, and earlier rows come from MapPrev shifted up by SecTick from Pyramid.Y.
+                    ' 1, and earlier rows come from MapPrev shifted up by SecTick from ViewTile.Y.
                     If i < SCRTLHGT - SecTick Then
-                        ch = Map(Pyramid.X + j, Pyramid.Y + i + SecTick, MapPrev).Chars(0)
+                        ch = Map(ViewTile.X + j, ViewTile.Y + i + SecTick, MapPrev).Chars(0)
                     Else
-                        ch = Map(Pyramid.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(0)
+                        ch = Map(ViewTile.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(0)
                     End If
 
                     If ch = Chr(33) Then
                         If i < SCRTLHGT - SecTick Then
-                            ch = Map(Pyramid.X + j, Pyramid.Y + i + SecTick, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j, ViewTile.Y + i + SecTick, MapPrev).Chars(1)
                         Else
-                            ch = Map(Pyramid.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(1)
+                            ch = Map(ViewTile.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
@@ -302,35 +302,35 @@ Partial Public Class Form1
                         ch = Chr(33)
                         locX = ((Asc(ch) Mod TOGGLEXYRATE)) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.25 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (Ito.X / 20)) * TileStrideX, (i + 0.75 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
+                        MapVs(index) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.25 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j + 0.25 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTX)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 0.75 - (ViewOffset.X / 20)) * TileStrideX, (i + 0.75 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + 0.00390625, locY + dTX)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     ElseIf ch = Chr(21) Then
                         If i < SCRTLHGT - SecTick Then
-                            ch = Map(Pyramid.X + j, Pyramid.Y + i + SecTick, MapPrev).Chars(1)
+                            ch = Map(ViewTile.X + j, ViewTile.Y + i + SecTick, MapPrev).Chars(1)
                         Else
-                            ch = Map(Pyramid.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(1)
+                            ch = Map(ViewTile.X + j, i + SecTick - SCRTLHGT + 1, MapID).Chars(1)
                         End If
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6
                     Else
                         locX = (Asc(ch) Mod TOGGLEXYRATE) * dTX
                         locY = (TOGGLEXYRATE * Ts + (Asc(ch) \ TOGGLEXYRATE)) * dTY
-                        MapVs(index) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
-                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
-                        MapVs(index + 2) = New TransformedColoredTextured((j - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
-                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (Ito.X / 20)) * TileStrideX, (i + 1 - (Ito.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
+                        MapVs(index) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY)
+                        MapVs(index + 1) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY)
+                        MapVs(index + 2) = New TransformedColoredTextured((j - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX, locY + dTY)
+                        MapVs(index + 3) = New TransformedColoredTextured((j + 1 - (ViewOffset.X / 20)) * TileStrideX, (i + 1 - (ViewOffset.Y / 20)) * TileStrideY, 0, 1, &HFFFFFF, locX + dTX, locY + dTY)
                         MapVs(index + 4) = MapVs(index + 2)
                         MapVs(index + 5) = MapVs(index + 1)
                         index += 6

@@ -22,18 +22,19 @@ Partial Public Class Form1
         Dim FlameOffset As Integer
         'update Skilifts
         For X = 0 To LIFTSMAX
-            ' Every quad uses the same world-to-screen mapping. World units are 20 per tile, Ito
-            ' is the camera origin in world units, and Pyramid shifts by whole tiles. With
-            ' TileStrideX 32, Ito.X 100, Pyramid.X 0.5 and X 140: (140-100)*32/20 - 0.5*32 = 64 -
-            ' 16 = 48 px. Texture u runs in sixteenths and v in eighths of the sheet.
+            ' Every quad uses the same world-to-screen mapping. World units are 20 per tile,
+            ' ViewTile is the tile at the view's top-left corner and ViewOffset the world units
+            ' into it. With TileStrideX 32, ViewOffset.X 10, ViewTile.X 2 and X 140:
+            ' (140-10)*32/20 - 2*32 = 208 - 64 = 144 px. Texture u runs in sixteenths and v in
+            ' eighths of the sheet.
             MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-            CSng((Skilift(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Skilift(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, -1, CSng((SDir) / 16), 0.375F)
+            CSng((Skilift(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Skilift(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, -1, CSng((SDir) / 16), 0.375F)
             MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-            CSng((Skilift(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Skilift(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir + 1) / 16), 0.375F)
+            CSng((Skilift(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Skilift(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir + 1) / 16), 0.375F)
             MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-            CSng((Skilift(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Skilift(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir) / 16), 0.5F)
+            CSng((Skilift(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Skilift(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir) / 16), 0.5F)
             MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-            CSng((Skilift(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Skilift(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir + 1) / 16), 0.5F)
+            CSng((Skilift(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Skilift(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SDir + 1) / 16), 0.5F)
             ' Vertices 0 to 3 are top-left, top-right, bottom-left and bottom-right. Copies of 2
             ' and 1 close the second triangle (3, 2, 1), so both triangles share one winding.
             ' Every quad below repeats this pattern and advances V by exactly 6.
@@ -55,25 +56,25 @@ Partial Public Class Form1
                     SheetX = 12
                 End If
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, -1, CSng((SheetX) / 16), CSng((BeastSet) / 8))
+                CSng((Beasts(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, -1, CSng((SheetX) / 16), CSng((BeastSet) / 8))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX + 1) / 16), CSng((BeastSet) / 8))
+                CSng((Beasts(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX + 1) / 16), CSng((BeastSet) / 8))
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX) / 16), CSng((BeastSet + 1) / 8))
+                CSng((Beasts(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX) / 16), CSng((BeastSet + 1) / 8))
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX + 1) / 16), CSng((BeastSet + 1) / 8))
+                CSng((Beasts(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((SheetX + 1) / 16), CSng((BeastSet + 1) / 8))
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
             Else
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, -1, 0.75F, 0.5F)
+                CSng((Beasts(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, -1, 0.75F, 0.5F)
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.8125F, 0.5F)
+                CSng((Beasts(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.8125F, 0.5F)
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.75F, 0.625F)
+                CSng((Beasts(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.75F, 0.625F)
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Beasts(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Beasts(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.8125F, 0.625F)
+                CSng((Beasts(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Beasts(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.8125F, 0.625F)
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -85,13 +86,13 @@ Partial Public Class Form1
             ' Inactive bullets add no vertices.
             If Bullets(X).Activated Then
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Bullets(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Bullets(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element) / 16), 0.875F)
+                CSng((Bullets(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Bullets(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element) / 16), 0.875F)
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Bullets(X).X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Bullets(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element + 1) / 16), 0.875F)
+                CSng((Bullets(X).X + 16 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Bullets(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element + 1) / 16), 0.875F)
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Bullets(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Bullets(X).Y + 16 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element) / 16), 1.0F)
+                CSng((Bullets(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Bullets(X).Y + 16 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element) / 16), 1.0F)
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((Bullets(X).X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Bullets(X).Y + 16 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element + 1) / 16), 1.0F)
+                CSng((Bullets(X).X + 16 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Bullets(X).Y + 16 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Bullets(X).Element + 1) / 16), 1.0F)
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -130,13 +131,13 @@ Partial Public Class Form1
                 End If
 
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((CloudSplash(X).X + 32 + 32 * Math.Cos(CloudAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((CloudSplash(X).Y + 32 - 32 * Math.Sin(CloudAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5F, CSng(FrameX / 8))
+                CSng((CloudSplash(X).X + 32 + 32 * Math.Cos(CloudAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((CloudSplash(X).Y + 32 - 32 * Math.Sin(CloudAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5F, CSng(FrameX / 8))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((CloudSplash(X).X + 32 + 32 * Math.Sin(CloudAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((CloudSplash(X).Y + 32 + 32 * Math.Cos(CloudAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5625F, CSng(FrameX / 8))
+                CSng((CloudSplash(X).X + 32 + 32 * Math.Sin(CloudAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((CloudSplash(X).Y + 32 + 32 * Math.Cos(CloudAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5625F, CSng(FrameX / 8))
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((CloudSplash(X).X + 32 - 32 * Math.Sin(CloudAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((CloudSplash(X).Y + 32 - 32 * Math.Cos(CloudAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5F, CSng((FrameX + 1) / 8))
+                CSng((CloudSplash(X).X + 32 - 32 * Math.Sin(CloudAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((CloudSplash(X).Y + 32 - 32 * Math.Cos(CloudAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5F, CSng((FrameX + 1) / 8))
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((CloudSplash(X).X + 32 - 32 * Math.Cos(CloudAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((CloudSplash(X).Y + 32 + 32 * Math.Sin(CloudAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5625F, CSng((FrameX + 1) / 8))
+                CSng((CloudSplash(X).X + 32 - 32 * Math.Cos(CloudAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((CloudSplash(X).Y + 32 + 32 * Math.Sin(CloudAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, CloudColor, 0.5625F, CSng((FrameX + 1) / 8))
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -158,13 +159,13 @@ Partial Public Class Form1
                     FrameX = 0
                 End If
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((DustSplash(X).X + 14 + 14 * Math.Cos(DustAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((DustSplash(X).Y + 14 - 14 * Math.Sin(DustAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.625F, CSng(FrameX / 8))
+                CSng((DustSplash(X).X + 14 + 14 * Math.Cos(DustAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((DustSplash(X).Y + 14 - 14 * Math.Sin(DustAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.625F, CSng(FrameX / 8))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((DustSplash(X).X + 14 + 14 * Math.Sin(DustAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((DustSplash(X).Y + 14 + 14 * Math.Cos(DustAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.6875F, CSng(FrameX / 8))
+                CSng((DustSplash(X).X + 14 + 14 * Math.Sin(DustAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((DustSplash(X).Y + 14 + 14 * Math.Cos(DustAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.6875F, CSng(FrameX / 8))
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((DustSplash(X).X + 14 - 14 * Math.Sin(DustAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((DustSplash(X).Y + 14 - 14 * Math.Cos(DustAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.625F, CSng((FrameX + 1) / 8))
+                CSng((DustSplash(X).X + 14 - 14 * Math.Sin(DustAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((DustSplash(X).Y + 14 - 14 * Math.Cos(DustAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.625F, CSng((FrameX + 1) / 8))
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((DustSplash(X).X + 14 - 14 * Math.Cos(DustAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((DustSplash(X).Y + 14 + 14 * Math.Sin(DustAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.6875F, CSng((FrameX + 1) / 8))
+                CSng((DustSplash(X).X + 14 - 14 * Math.Cos(DustAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((DustSplash(X).Y + 14 + 14 * Math.Sin(DustAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.6875F, CSng((FrameX + 1) / 8))
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -197,13 +198,13 @@ Partial Public Class Form1
 
 
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((SparkSplash(X).X + 14 + 14 * Math.Cos(SparkAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((SparkSplash(X).Y + 14 - 14 * Math.Sin(SparkAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.5625F, CSng(FrameX / 8))
+                CSng((SparkSplash(X).X + 14 + 14 * Math.Cos(SparkAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((SparkSplash(X).Y + 14 - 14 * Math.Sin(SparkAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.5625F, CSng(FrameX / 8))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((SparkSplash(X).X + 14 + 14 * Math.Sin(SparkAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((SparkSplash(X).Y + 14 + 14 * Math.Cos(SparkAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.625F, CSng(FrameX / 8))
+                CSng((SparkSplash(X).X + 14 + 14 * Math.Sin(SparkAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((SparkSplash(X).Y + 14 + 14 * Math.Cos(SparkAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.625F, CSng(FrameX / 8))
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((SparkSplash(X).X + 14 - 14 * Math.Sin(SparkAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((SparkSplash(X).Y + 14 - 14 * Math.Cos(SparkAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.5625F, CSng((FrameX + 1) / 8))
+                CSng((SparkSplash(X).X + 14 - 14 * Math.Sin(SparkAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((SparkSplash(X).Y + 14 - 14 * Math.Cos(SparkAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.5625F, CSng((FrameX + 1) / 8))
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((SparkSplash(X).X + 14 - 14 * Math.Cos(SparkAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((SparkSplash(X).Y + 14 + 14 * Math.Sin(SparkAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.625F, CSng((FrameX + 1) / 8))
+                CSng((SparkSplash(X).X + 14 - 14 * Math.Cos(SparkAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((SparkSplash(X).Y + 14 + 14 * Math.Sin(SparkAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, TimerColor, 0.625F, CSng((FrameX + 1) / 8))
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -222,13 +223,13 @@ Partial Public Class Form1
         OffsetTile = HighJumpCounter * (HighJumpCounter - HIGHJUMPMAX) \ 2
         ' The player is 16 units square, drawn from column SDir, row 0.
         MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-        CSng((Self.X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Self.Y - Ito.Y + OffsetTile) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, SelfColor, SDir / 16, 0)
+        CSng((Self.X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Self.Y - ViewOffset.Y + OffsetTile) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, SelfColor, SDir / 16, 0)
         MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-        CSng((Self.X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Self.Y - Ito.Y + OffsetTile) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, SelfColor, (SDir + 1) / 16, 0)
+        CSng((Self.X + 16 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Self.Y - ViewOffset.Y + OffsetTile) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, SelfColor, (SDir + 1) / 16, 0)
         MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-        CSng((Self.X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Self.Y + 16 - Ito.Y + OffsetTile) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, SelfColor, SDir / 16, 1 / 8)
+        CSng((Self.X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Self.Y + 16 - ViewOffset.Y + OffsetTile) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, SelfColor, SDir / 16, 1 / 8)
         MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-        CSng((Self.X + 16 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Self.Y + 16 - Ito.Y + OffsetTile) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, SelfColor, (SDir + 1) / 16, 1 / 8)
+        CSng((Self.X + 16 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Self.Y + 16 - ViewOffset.Y + OffsetTile) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, SelfColor, (SDir + 1) / 16, 1 / 8)
         MapVs(V + 4) = MapVs(V + 2)
         MapVs(V + 5) = MapVs(V + 1)
         V += 6
@@ -244,13 +245,13 @@ Partial Public Class Form1
                 If Darksiders(I).Activated Then
                     ' Darksiders are drawn from column Drxn, row 1.
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Darksiders(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Darksiders(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn) / 16), CSng(1 / 8))
+                    CSng((Darksiders(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Darksiders(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn) / 16), CSng(1 / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Darksiders(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Darksiders(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn + 1) / 16), CSng(1 / 8))
+                    CSng((Darksiders(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Darksiders(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn + 1) / 16), CSng(1 / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Darksiders(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Darksiders(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn) / 16), CSng(2 / 8))
+                    CSng((Darksiders(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Darksiders(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn) / 16), CSng(2 / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Darksiders(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Darksiders(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn + 1) / 16), CSng(2 / 8))
+                    CSng((Darksiders(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Darksiders(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Darksiders(I).Drxn + 1) / 16), CSng(2 / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
@@ -269,13 +270,13 @@ Partial Public Class Form1
                 If Lightsiders(I).Activated Then
                     ' Lightsiders are drawn from column Drxn, row 2.
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Lightsiders(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Lightsiders(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn) / 16), CSng(1 / 4))
+                    CSng((Lightsiders(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Lightsiders(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn) / 16), CSng(1 / 4))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Lightsiders(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Lightsiders(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn + 1) / 16), CSng(1 / 4))
+                    CSng((Lightsiders(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Lightsiders(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn + 1) / 16), CSng(1 / 4))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Lightsiders(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Lightsiders(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn) / 16), CSng(3 / 8))
+                    CSng((Lightsiders(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Lightsiders(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn) / 16), CSng(3 / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Lightsiders(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Lightsiders(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn + 1) / 16), CSng(3 / 8))
+                    CSng((Lightsiders(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Lightsiders(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Lightsiders(I).Drxn + 1) / 16), CSng(3 / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
@@ -300,13 +301,13 @@ Partial Public Class Form1
             While I <= ENEMIESMAX AndAlso Antipersonnels(I).MI <= MapID
                 If Antipersonnels(I).Activated Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Antipersonnels(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Antipersonnels(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP) / 16), CSng(FlameOffset / 8))
+                    CSng((Antipersonnels(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Antipersonnels(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP) / 16), CSng(FlameOffset / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Antipersonnels(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Antipersonnels(I).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP + 1) / 16), CSng(FlameOffset / 8))
+                    CSng((Antipersonnels(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Antipersonnels(I).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP + 1) / 16), CSng(FlameOffset / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Antipersonnels(I).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Antipersonnels(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP) / 16), CSng((FlameOffset + 1) / 8))
+                    CSng((Antipersonnels(I).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Antipersonnels(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP) / 16), CSng((FlameOffset + 1) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Antipersonnels(I).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Antipersonnels(I).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP + 1) / 16), CSng((FlameOffset + 1) / 8))
+                    CSng((Antipersonnels(I).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Antipersonnels(I).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng((Antipersonnels(I).AP + 1) / 16), CSng((FlameOffset + 1) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
@@ -342,13 +343,13 @@ Partial Public Class Form1
         If StarTimer > 0 Then
             For X = 0 To STARSMAX
                 MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                CSng((StarSplash(X).X + 14 + 14 * Math.Cos(SAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((StarSplash(X).Y + 14 - 14 * Math.Sin(SAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(1 / 16), CSng(1 / 2))
+                CSng((StarSplash(X).X + 14 + 14 * Math.Cos(SAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((StarSplash(X).Y + 14 - 14 * Math.Sin(SAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(1 / 16), CSng(1 / 2))
                 MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                CSng((StarSplash(X).X + 14 + 14 * Math.Sin(SAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((StarSplash(X).Y + 14 + 14 * Math.Cos(SAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(2 / 16), CSng(1 / 2))
+                CSng((StarSplash(X).X + 14 + 14 * Math.Sin(SAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((StarSplash(X).Y + 14 + 14 * Math.Cos(SAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(2 / 16), CSng(1 / 2))
                 MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                CSng((StarSplash(X).X + 14 - 14 * Math.Sin(SAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((StarSplash(X).Y + 14 - 14 * Math.Cos(SAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(1 / 16), CSng(5 / 8))
+                CSng((StarSplash(X).X + 14 - 14 * Math.Sin(SAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((StarSplash(X).Y + 14 - 14 * Math.Cos(SAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(1 / 16), CSng(5 / 8))
                 MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                CSng((StarSplash(X).X + 14 - 14 * Math.Cos(SAng(X)) - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((StarSplash(X).Y + 14 + 14 * Math.Sin(SAng(X)) - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(2 / 16), CSng(5 / 8))
+                CSng((StarSplash(X).X + 14 - 14 * Math.Cos(SAng(X)) - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((StarSplash(X).Y + 14 + 14 * Math.Sin(SAng(X)) - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, CSng(2 / 16), CSng(5 / 8))
                 MapVs(V + 4) = MapVs(V + 2)
                 MapVs(V + 5) = MapVs(V + 1)
                 V += 6
@@ -362,13 +363,13 @@ Partial Public Class Form1
             If ExplosionFrame(X) > 0 Then
                 If ExplosionFrame(X) < 24 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 20 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 20 + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 20 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 20 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 20 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 20 + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
@@ -376,13 +377,13 @@ Partial Public Class Form1
                 ' The second piece is offset by 10 across and 20 down.
                 If ExplosionFrame(X) < 28 AndAlso ExplosionFrame(X) > 4 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 10 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 10 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 20 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((1 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 10 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 10 + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 10 + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 20 + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6
@@ -390,13 +391,13 @@ Partial Public Class Form1
                 ' The third piece is offset by 10 down and has no upper frame bound here.
                 If ExplosionFrame(X) > 8 Then
                     MapVs(V) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 10 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 1) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 10 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((2 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 2) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.25F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 3) = New CustomVertex.TransformedColoredTextured( _
-                    CSng((Explosions(X).X + 32 - Ito.X) * TileStrideX / 20 - Pyramid.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - Ito.Y) * TileStrideY / 20 - Pyramid.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
+                    CSng((Explosions(X).X + 32 - ViewOffset.X) * TileStrideX / 20 - ViewTile.X * TileStrideX), CSng((Explosions(X).Y + 10 + 32 - ViewOffset.Y) * TileStrideY / 20 - ViewTile.Y * TileStrideY), 0.0F, 1.0F, &HFFFFFF, 0.3125F, CSng((3 + ExplosionFrame(X) \ 4) / 8))
                     MapVs(V + 4) = MapVs(V + 2)
                     MapVs(V + 5) = MapVs(V + 1)
                     V += 6

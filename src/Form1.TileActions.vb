@@ -150,9 +150,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Function SuitableReplacement(ByVal X As Integer, ByVal Y As Integer) As String
         'Returns a tile that disappearing wall under observe could be repaired at
-        Dim H0 As String = "0"
-
-        Return H0
+        Return "0"
 
     End Function
 

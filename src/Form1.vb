@@ -148,7 +148,7 @@ Partial Public Class Form1
     Private Const Chr30 As String = ChrW(30) 'All 4 Corners
     Private Const Chr31 As String = ChrW(31) 'All 4 Edges
     Private Const Chr27 As String = ChrW(27)
-    Private Const MUDGEN As String = "vwxy" & Chr27 & Chr28 & Chr29 & Chr30 & Chr31 'current tiles
+    Private Const CurrentChars As String = "vwxy" & Chr27 & Chr28 & Chr29 & Chr30 & Chr31 'current tiles
     Private Const Chr26 As String = ChrW(26) 'Escape
     Private Const Chr147 As String = ChrW(147) 'Pipe
     Private Const Chr148 As String = ChrW(148) 'Under Pipe
@@ -204,8 +204,8 @@ Partial Public Class Form1
 
 
     'Tile Info...
-    Dim Pyramid As Point
-    Dim Ito As Point
+    Dim ViewTile As Point 'the map tile at the view's top-left corner
+    Dim ViewOffset As Point 'how far into that tile the view starts, 0 to 19
     Dim SavePointSelf As Point
     Dim SavePointSGV As Point
     Dim LandResolve As Integer

@@ -102,7 +102,7 @@ Public Class Game
   End Function
 
   Public Sub KeyDown(K As Keys)
-    Run("FormD_KeyDown", Form, New KeyEventArgs(K))
+    Run("Form1_DirectionKeyDown", Form, New KeyEventArgs(K))
     Run("Form1_KeyDown", Form, New KeyEventArgs(K))
   End Sub
 
