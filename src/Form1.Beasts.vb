@@ -1,6 +1,5 @@
 Option Explicit On
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Places the current map's beasts for one call, kills the player on contact unless mid-jump,

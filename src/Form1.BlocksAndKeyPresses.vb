@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Pushes the block on tile (X, Y) one tile in direction D. Returns True only when the block

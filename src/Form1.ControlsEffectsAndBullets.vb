@@ -1,26 +1,6 @@
 Imports System.IO
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
-
-    ' Dimensional constants
-
-
-    ' Velocity movement constants
-
-    ' Game object constants
-
-    ' Terrain constants
-
-    ' Global variables
-
-    ' Particle system
-
-    ' Resumption variables preserved during debug time
-    ' Game objects
-    
-    'Control variables
-
 
     ''' <summary>
     ''' Only maps flagged dirty reread their file, which is named by map index from 0 to MM. The
@@ -48,7 +28,6 @@ Partial Public Class Form1
         ' Nothing, which also throws. Keys read before the failure stay changed.
         Dim Fetch As StreamReader
         Dim Next_Key As String
-        Dim Index As Integer
 
         Fetch = New StreamReader(Application.StartupPath & "\ctrls.txt")
         Next_Key = Fetch.ReadLine
@@ -88,7 +67,6 @@ Partial Public Class Form1
         ' This overwrites ctrls.txt with one Keys name per line, in the order LoadControls
         ' expects.
         Dim Writer As StreamWriter
-        Dim Index As Integer
         Writer = New StreamWriter(Application.StartupPath & "\ctrls.txt")
         Writer.WriteLine(UpKey.ToString)
         Writer.WriteLine(DownKey.ToString)

@@ -8,7 +8,6 @@ Imports System.Math
 
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
 
     Private Sub HandleDarkside()

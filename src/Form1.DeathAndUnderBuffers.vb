@@ -1,7 +1,6 @@
 Imports Microsoft.DirectX
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Fills MapBfr with the visible map window as a triangle list. Each cell takes six vertices:

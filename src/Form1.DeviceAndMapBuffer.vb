@@ -2,7 +2,6 @@ Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
 
     Private Sub Init()

@@ -1,11 +1,4 @@
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
-
-#Region " Global Constants "
-#End Region
-
-#Region " Global Variables "
-#End Region
 
 #Region " Game "
     Private Sub ProcessDiscovery(ByVal S As String)

@@ -1,7 +1,6 @@
 Imports Microsoft.DirectX.DirectSound
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     Private Const Burnables As String = "0267894ABCDEFGHIJKLMNOQS=abcdefghijklmn#"",.-"
 

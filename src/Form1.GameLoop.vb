@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Math
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' This handler keeps running until quit, so the window must be shown here. Where the form

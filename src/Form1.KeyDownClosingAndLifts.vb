@@ -3,7 +3,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Imports Microsoft.DirectX.DirectSound
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.Escape Then Running = False

@@ -1,11 +1,9 @@
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.Direct3DX
 Imports System.Math
 Imports Microsoft.DirectX.DirectSound
 Imports Microsoft.Win32
 Imports Microsoft.DirectX.AudioVideoPlayback
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Handles every key release for all display modes. Each mode reads keys only in its own

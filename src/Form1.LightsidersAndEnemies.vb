@@ -1,8 +1,4 @@
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
-
-#Region " Member Fields "
-#End Region
 
 #Region " Private Methods "
     ''' <summary>

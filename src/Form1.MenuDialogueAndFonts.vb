@@ -7,12 +7,7 @@ Imports System.Drawing.Imaging
 
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
-
-    ' Main Continue Controls Setup Constants
-
-    ' Graphical Menu Constants
     Private Sub SetupMenu()
 
         ' variables for locking vertexbuffer

@@ -1,12 +1,10 @@
 Imports System.Math
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Microsoft.DirectX.Direct3DX
 Imports Microsoft.DirectX.DirectSound
 Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
 #Region "Subroutines"
 

@@ -7,18 +7,7 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Imports System.ComponentModel
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
-#Region " Windows Form Designer generated code "
-#Region "Fields you could want."
-    'little note: You should never need to change these values.  These constants are everything.
-    'Basicaly, anything relating to a fixed value is in here.
-    'Don't try to change MX or MY unless you ARE changing all your maps
-    'Once again, do not change THIS value, but "playable" value may be changed...
-    'here are the characters of each character-type.  This can't be determined via tilesets etc.
-#End Region
-
-#End Region
 #Region "small add-on methods"
 #Region "ReloadMap"
     'this submethod is not dynamic with rooms

@@ -7,7 +7,6 @@ Imports Microsoft.DirectX.DirectSound
 Imports System.Drawing.Drawing2D
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Writes the whole save as plain text, one value per line, in a fixed order. A loader has no

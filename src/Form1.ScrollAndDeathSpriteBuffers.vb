@@ -3,14 +3,7 @@ Imports Microsoft.DirectX.Direct3D
 Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
-	Inherits System.Windows.Forms.Form
 
-#Region "Declarations"
-
-
-#End Region
-
-#Region "Special Math Functions"
 	''' <summary>
 	''' Rebuilds the sprite buffer with one quad for the player while the map scrolls by whole
 	''' tiles. SecTick is the tile offset, and ScrollDir picks which axis it applies to and with
@@ -21,7 +14,7 @@ Partial Public Class Form1
 		MapVs = SpriteBfr.Lock(0, LockFlags.None)
 
 		Dim t As Integer = 0
-		Dim Z, X, Y As Single
+		Dim Z As Single
 
 		Dim W As Integer
 		' W is the colour on all four corners of the player quad. It is &HFF80 only while
@@ -97,7 +90,7 @@ Partial Public Class Form1
 		MapVs = SpriteBfr.Lock(0, LockFlags.None)
 
 		Dim i, t As Integer
-		Dim Z, X, Y As Single
+		Dim Z As Single
 
 		t = 0
 		' Skilift must have at least 20 entries, because the next loop reads indices 0 to 19.
@@ -241,5 +234,4 @@ Partial Public Class Form1
 		SpriteVertices = t
 		SpriteBfr.Unlock()
 	End Sub
-#End Region
 End Class

@@ -7,7 +7,6 @@ Imports Microsoft.DirectX.Direct3D.CustomVertex
 
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
 
     ''' <summary>

@@ -1,7 +1,6 @@
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Rebuilds the whole sprite list every frame as a triangle list, six vertices per quad, with V

@@ -5,7 +5,6 @@ Imports System.Drawing.Text
 Imports Microsoft.DirectX.AudioVideoPlayback
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Turns the 3x3 block centred on (X,Y) into nine blast tiles, one glyph per position. A tile

@@ -5,7 +5,6 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Imports System.Text
 
 Partial Public Class Form1
-    Inherits System.Windows.Forms.Form
 
 
     Private Sub SetupTimer()
@@ -286,7 +285,6 @@ Partial Public Class Form1
         Dim char2 As Integer
         Dim XT As Integer
         Dim YT As Integer
-        Dim SW As StreamWriter
         ' Reads MY+1 = 90 lines. A shorter file makes ReadLine return Nothing and the next Chars
         ' call throw. Encoding.Default keeps the letters above 127 as the code page maps them,
         ' which the Asc comparisons rely on.

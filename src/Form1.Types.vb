@@ -1,5 +1,4 @@
 Partial Public Class Form1
-  Inherits System.Windows.Forms.Form
 
   ''' <summary>
   ''' A shot on the field. It moves SPD pixels per Move call along Drxn.

@@ -1,7 +1,5 @@
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports Sonic3
-Imports Sonic3.SpriteDraw
 Imports System.Drawing.Imaging
 Imports Microsoft.DirectX.DirectSound
 Imports System.Windows.Forms.Keys
@@ -64,6 +62,7 @@ Partial Public Class Form1
     Dim FontTx As Texture
     Dim CldTx As Texture
 
+    'Don't try to change MX or MY unless you ARE changing all your maps
     Private Const MX As Integer = 119 'map size 
     Private Const MY As Integer = 89
     Private Const MM As Integer = 194

@@ -4,19 +4,19 @@ Imports Microsoft.DirectX.AudioVideoPlayback
 Public Class Sonic3
   Private Declare Function PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, _
     ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
-  Public Const SND_APPLICATION As Integer = &H80 'Originally 128.
-  Public Const SND_ALIAS As Integer = &H10000 'Originally 65536.
-  Public Const SND_ALIAS_ID As Integer = &H110000 'Originally 1114112.
-  Public Const SND_ASYNC As Integer = &H1 'Originally 1.
-  Public Const SND_FILENAME As Integer = &H20000 'Originally 131072.
-  Public Const SND_LOOP As Integer = &H8 'Originally 8.
-  Public Const SND_MEMORY As Integer = &H4 'Originally 4.
-  Public Const SND_NODEFAULT As Integer = &H2 'Originally 2.
-  Public Const SND_NOSTOP As Integer = &H10 'Originally 16.
-  Public Const SND_NOWAIT As Integer = &H2000 'Originally 8192.
-  Public Const SND_PURGE As Integer = &H40 'Originally 64.
-  Public Const SND_RESOURCE As Integer = &H40004 'Originally 262148.
-  Public Const SND_SYNC As Integer = &H0 'Originally 0.
+  Public Const SND_APPLICATION As Integer = &H80
+  Public Const SND_ALIAS As Integer = &H10000
+  Public Const SND_ALIAS_ID As Integer = &H110000
+  Public Const SND_ASYNC As Integer = &H1
+  Public Const SND_FILENAME As Integer = &H20000
+  Public Const SND_LOOP As Integer = &H8
+  Public Const SND_MEMORY As Integer = &H4
+  Public Const SND_NODEFAULT As Integer = &H2
+  Public Const SND_NOSTOP As Integer = &H10
+  Public Const SND_NOWAIT As Integer = &H2000
+  Public Const SND_PURGE As Integer = &H40
+  Public Const SND_RESOURCE As Integer = &H40004
+  Public Const SND_SYNC As Integer = &H0
 
   Public Prevent As Boolean, MusicVol As Integer, WaveVol As Integer, Mfn As String = String.Empty
   Private WithEvents Bbx As Audio
