@@ -1,6 +1,6 @@
 Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
-Imports System.io
+Imports System.IO
 Imports Microsoft.DirectX.DirectSound
 Imports System.Media
 Imports Microsoft.DirectX.AudioVideoPlayback

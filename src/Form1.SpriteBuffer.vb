@@ -11,9 +11,7 @@ Partial Public Class Form1
     Private Sub SetupSpriteBuffer()
         ' Offset 0 with no flags locks the whole buffer. MapVs writes go into it until the Unlock
         ' at the end, so every path must reach that Unlock.
-        Dim VArray As Array = SpriteBfr.Lock(0, LockFlags.None)
-
-        MapVs = VArray
+        MapVs = SpriteBfr.Lock(0, LockFlags.None)
         Dim X As Integer
         Dim I As Integer
         Dim V As Integer = 0 'vertex iterator

@@ -11,7 +11,6 @@ Partial Public Class Form1
         Dim TimerStr As String
         Dim Number As Integer
         Dim Displacement As Single
-        Dim VB As Array
         Dim VBArray As CustomVertex.TransformedColoredTextured()
         Dim VBPnt As Integer
         Dim I As Integer
@@ -20,8 +19,7 @@ Partial Public Class Form1
         ' Example: Tick 226800 gives 01:03:00.
         TimerStr = (((Tick \ 216000) Mod 60).ToString("00") & ":" & ((Tick \ 3600) Mod 60).ToString("00") & ":" & ((Tick \ 60) Mod 60).ToString("00"))
         Displacement = 16
-        VB = TimerBfr.Lock(0, LockFlags.None)
-        VBArray = CType(VB, CustomVertex.TransformedColoredTextured())
+        VBArray = TimerBfr.Lock(0, LockFlags.None)
 
         VBPnt = 0
         ' TimerStr is always 8 characters, hh:mm:ss. Positions 2 and 5 are the colons, drawn from

@@ -90,7 +90,7 @@ Public Class Sonic3
   End Function
   Public Function StopMusic() As Double
     ' This returns 0 when no music is loaded or it is already stopped.
-    If Bbx Is Nothing = False AndAlso Bbx.Stopped = False Then
+    If Bbx IsNot Nothing AndAlso Bbx.Stopped = False Then
       StopMusic = Bbx.CurrentPosition : Bbx.Stop()
     End If
   End Function
@@ -110,7 +110,7 @@ Public Class Sonic3
       Else MusicVol = Percent
       ' For example, 80 percent gives -200.
       Dim I As Integer = (MusicVol - 100) * 10
-      If Bbx Is Nothing = False Then Bbx.Volume = I
+      If Bbx IsNot Nothing Then Bbx.Volume = I
       Return True
     Catch ex As Exception
       Return False
