@@ -235,7 +235,7 @@ Partial Public Class Form1
         ' checks.
         If ProcLeft = True Then
             If AutoFace = True Then
-                SDir = 0
+                SDir = Direction.West
             End If
             ' The player moves on a 4-pixel grid. An unaligned X snaps down to the previous
             ' multiple of 4, for example 13 becomes 12.
@@ -334,7 +334,7 @@ Partial Public Class Form1
             End If
         ElseIf ProcRight = True Then
             If AutoFace = True Then
-                SDir = 2
+                SDir = Direction.East
             End If
             If Self.X Mod 4 = 0 Then
                 Self.X += 4
@@ -422,7 +422,7 @@ Partial Public Class Form1
         End If
         If ProcUp = True Then
             If AutoFace = True Then
-                SDir = 1
+                SDir = Direction.North
             End If
             If Self.Y Mod 4 = 0 Then
                 Self.Y -= 4
@@ -512,7 +512,7 @@ Partial Public Class Form1
             End If
         ElseIf ProcDown = True Then
             If AutoFace = True Then
-                SDir = 3
+                SDir = Direction.South
             End If
             If Self.Y Mod 4 = 0 Then
                 Self.Y += 4

@@ -128,7 +128,7 @@ Partial Public Class Form1
                                 If Map(X, Y, MapID) = "›" Then
                                     EventIndicator = 1200
                                     CameraCooldown = SHUTTERSPEED
-                                ElseIf SDir = 1 Then
+                                ElseIf SDir = Direction.North Then
                                     EventIndicator = 1400
                                     CameraCooldown = SHUTTERSPEED
                                 End If
@@ -142,7 +142,7 @@ Partial Public Class Form1
                                 If Map(X, Y, MapID) = "›" Then
                                     EventIndicator = 1200
                                     CameraCooldown = SHUTTERSPEED
-                                ElseIf SDir = 3 Then
+                                ElseIf SDir = Direction.South Then
                                     EventIndicator = 1400
                                     CameraCooldown = SHUTTERSPEED
                                 End If
@@ -160,7 +160,7 @@ Partial Public Class Form1
                                 If Map(X, Y, MapID) = "›" Then
                                     EventIndicator = 1200
                                     CameraCooldown = SHUTTERSPEED
-                                ElseIf SDir = 0 Then
+                                ElseIf SDir = Direction.West Then
                                     EventIndicator = 1400
                                     CameraCooldown = SHUTTERSPEED
                                 End If
@@ -174,7 +174,7 @@ Partial Public Class Form1
                                 If Map(X, Y, MapID) = "›" Then
                                     EventIndicator = 1200
                                     CameraCooldown = SHUTTERSPEED
-                                ElseIf SDir = 2 Then
+                                ElseIf SDir = Direction.East Then
                                     EventIndicator = 1400
                                     CameraCooldown = SHUTTERSPEED
                                 End If

@@ -160,13 +160,13 @@ GameLoop:
                 MotorFuel -= 1
                 ' The motorbike cloud moves along SDir: 0 is +X, 1 is +Y, 2 is -X, 3 is -Y. Any
                 ' other SDir emits no cloud.
-                If SDir = 0 Then
+                If SDir = Direction.West Then
                     CreateCloud(Self.X - 16, Self.Y - 16, 4, 0)
-                ElseIf SDir = 1 Then
+                ElseIf SDir = Direction.North Then
                     CreateCloud(Self.X - 16, Self.Y - 16, 0, 4)
-                ElseIf SDir = 2 Then
+                ElseIf SDir = Direction.East Then
                     CreateCloud(Self.X - 16, Self.Y - 16, -4, 0)
-                ElseIf SDir = 3 Then
+                ElseIf SDir = Direction.South Then
                     CreateCloud(Self.X - 16, Self.Y - 16, 0, -4)
                 End If
             End If

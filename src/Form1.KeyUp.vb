@@ -261,7 +261,7 @@ Partial Public Class Form1
                     ' For SDir 0 and 2 the shot gets a vertical jitter of RNG.Next(3)-1, which is
                     ' -1, 0 or +1 pixel. Other directions jitter X instead. Only the bullet is
                     ' jittered; the sparks start at the exact player position.
-                    If SDir = 0 OrElse SDir = 2 Then
+                    If SDir = Direction.West OrElse SDir = Direction.East Then
                         ' A weapon that is not owned, or a cycler of -1, matches no branch. Then
                         ' no sound plays and no slot is filled.
                         If WeaponCycler = 0 AndAlso HasExtinguisher = True Then
@@ -657,7 +657,7 @@ Partial Public Class Form1
                     ' X=44, Y=30 reads column (44-4)\20 = 2 at rows 30\20 = 1 and 46\20 = 2.
                     ' Facing right at X=44 reads column (44+20)\20 = 3. SDir 0 probes left, 1
                     ' above, 2 right, and any other value below.
-                    If SDir = 0 Then
+                    If SDir = Direction.West Then
                         'Hitting an event switch here!
                         If Map((Self.X - 4) \ 20, Self.Y \ 20, MapID)(0) = "?"c Then
                             ' Every tile string must hold at least one character, since the first
@@ -768,7 +768,7 @@ Partial Public Class Form1
                         ElseIf Map((Self.X - 4) \ 20, (Self.Y + 16) \ 20, MapID)(0) = "¢"c Then
                             Map((Self.X - 4) \ 20, (Self.Y + 16) \ 20, MapID) = "¡"
                         End If
-                    ElseIf SDir = 1 Then
+                    ElseIf SDir = Direction.North Then
                         If Map(Self.X \ 20, (Self.Y - 4) \ 20, MapID)(0) = "?"c Then
                             CusText(0) = Map(Self.X \ 20, (Self.Y - 4) \ 20, MapID).Substring(1)
                             If CusText(0).IndexOf("|"c) > 0 Then
@@ -871,7 +871,7 @@ Partial Public Class Form1
                         ElseIf (Map((Self.X + 16) \ 20, (Self.Y - 4) \ 20, MapID)(0) = "¢"c) Then
                             Map((Self.X + 16) \ 20, (Self.Y - 4) \ 20, MapID) = "¡"
                         End If
-                    ElseIf SDir = 2 Then
+                    ElseIf SDir = Direction.East Then
                         If Map((Self.X + 16 + 4) \ 20, Self.Y \ 20, MapID)(0) = "?"c Then
                             CusText(0) = Map((Self.X + 16 + 4) \ 20, Self.Y \ 20, MapID).Substring(1)
                             If CusText(0).IndexOf("|"c) > 0 Then

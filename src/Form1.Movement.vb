@@ -18,13 +18,13 @@ Partial Public Class Form1
 
         'HighJump
         If HighJumpCounter > 0 Then
-            If SDir = 0 Then
+            If SDir = Direction.West Then
                 Self.X -= 4
-            ElseIf SDir = 1 Then
+            ElseIf SDir = Direction.North Then
                 Self.Y -= 4
-            ElseIf SDir = 2 Then
+            ElseIf SDir = Direction.East Then
                 Self.X += 4
-            ElseIf SDir = 3 Then
+            ElseIf SDir = Direction.South Then
                 Self.Y += 4
             End If
             HighJumpCounter -= 1
@@ -71,13 +71,13 @@ Partial Public Class Form1
                 End If
             End If
             If GenCollDet(C, Self.X, Self.Y, 16) = True Then
-                If SDir = 0 Then
+                If SDir = Direction.West Then
                     Self.X += 4
-                ElseIf SDir = 1 Then
+                ElseIf SDir = Direction.North Then
                     Self.Y += 4
-                ElseIf SDir = 2 Then
+                ElseIf SDir = Direction.East Then
                     Self.X -= 4
-                ElseIf SDir = 3 Then
+                ElseIf SDir = Direction.South Then
                     Self.Y -= 4
                 End If
                 LandResolve -= 1
@@ -104,7 +104,7 @@ Partial Public Class Form1
                     If Dispmode <> DispModes.Scroll Then KeyPressHandling(GoLeft, GoUp, GoRight, GoDown, True)
                 End If
             Else
-                KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False)
+                KeyPressHandling(SDir = Direction.West, SDir = Direction.North, SDir = Direction.East, SDir = Direction.South, False)
                 JumpCooldown += 1
                 Pushed = True
             End If
@@ -150,21 +150,21 @@ MvtAfterMvt:
 
             If Terrain(0) = "Z"c OrElse Terrain(1) = "Z"c OrElse Terrain(2) = "Z"c OrElse Terrain(3) = "Z"c Then
                 If HasIceBoots = False Then
-                    KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False)
+                    KeyPressHandling(SDir = Direction.West, SDir = Direction.North, SDir = Direction.East, SDir = Direction.South, False)
                     TurnCooldown = 0
                     Pushed = True
                 End If
             ElseIf Terrain(0) = "z"c OrElse Terrain(1) = "z"c OrElse Terrain(2) = "z"c OrElse Terrain(3) = "z"c Then
                 If TurnCooldown <= 0 Then
-                    KeyPressHandling(SDir = 3, SDir = 0, SDir = 1, SDir = 2, True)
+                    KeyPressHandling(SDir = Direction.South, SDir = Direction.West, SDir = Direction.North, SDir = Direction.East, True)
                     TurnCooldown = 4
                 Else
-                    KeyPressHandling(SDir = 0, SDir = 1, SDir = 2, SDir = 3, False)
+                    KeyPressHandling(SDir = Direction.West, SDir = Direction.North, SDir = Direction.East, SDir = Direction.South, False)
                     TurnCooldown -= 1
                 End If
                 Pushed = True
             ElseIf Terrain(0) = "Y"c OrElse Terrain(1) = "Y"c OrElse Terrain(2) = "Y"c OrElse Terrain(3) = "Y"c Then
-                KeyPressHandling(SDir = 2, SDir = 3, SDir = 0, SDir = 1, False)
+                KeyPressHandling(SDir = Direction.East, SDir = Direction.South, SDir = Direction.West, SDir = Direction.North, False)
                 TurnCooldown = 0
                 Pushed = True
             Else
